@@ -1,5 +1,5 @@
 using Microsoft.VisualStudio.TestTools.UnitTesting;
-using NoHardLockReadWriteLocker;
+using NoHardLockingRWLocker;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;

@@ -1,11 +1,11 @@
 Imports System.Threading
 
 Module ProgramMain
-    Private Lock As New NoHardLockReadWriteLocker.ReadWriteLocker(True)
+    Private Lock As New NoHardLockingRWLocker.ReadWriteLocker(True)
     Private List As New List(Of Integer)(New Integer() {0, 5, 0, 4, 0, 3, 0, 2, 0, 1})
     Private IsBusy As Integer
 
-    Private Lock1 As New NoHardLockReadWriteLocker.ReadWriteLocker(True)
+    Private Lock1 As New NoHardLockingRWLocker.ReadWriteLocker(True)
     Private List1 As New List(Of Integer)(New Integer() {0, 5, 0, 4, 0, 3, 0, 2, 0, 1})
     Private IsBusy1 As Integer
 

@@ -270,13 +270,41 @@ Public Class ReadWriteLocker
         End Get
     End Property
 
+    ''' <summary>
+    ''' True while the calling thread holds a read or a write lock on this instance.
+    ''' </summary>
     Public Function IsCurrentThreadLockedForReading() As Boolean Implements IReadWriteLocker.IsCurrentThreadLockedForReading
-        Return True
+        Dim currentThreadId = Thread.CurrentThread.ManagedThreadId
+        SyncLock _SyncRoot
+            SyncLock _ReadingThreadIds
+                Return _ReadingThreadIds.ContainsKey(currentThreadId) OrElse _LockedThreads.ContainsKey(currentThreadId)
+            End SyncLock
+        End SyncLock
     End Function
 
+    ''' <summary>
+    ''' True while the calling thread holds a write lock on this instance.
+    ''' </summary>
     Public Function IsCurrentThreadLockedForWriting() As Boolean Implements IReadWriteLocker.IsCurrentThreadLockedForWriting
-        Return True
+        SyncLock _SyncRoot
+            Return _LockedThreads.ContainsKey(Thread.CurrentThread.ManagedThreadId)
+        End SyncLock
     End Function
+
+    ''' <summary>
+    ''' True while a thread chosen because every entered thread waited holds the lock it was
+    ''' chosen for, by this instance's own choice or by the shared one made here.
+    ''' </summary>
+    Public ReadOnly Property IsSuperThreadRunning As Boolean
+        Get
+            SyncLock _AllEnteredLocally
+                If (_SuperUnlockedLocally <> NoThreadId) AndAlso (_SuperRunCountLocally > 0) Then Return True
+            End SyncLock
+            SyncLock _AllEntered
+                Return (_SuperUnlocked <> NoThreadId) AndAlso (_SuperRunCount > 0) AndAlso (_LocalSuperRunCount > 0)
+            End SyncLock
+        End Get
+    End Property
 
 
     ''' <summary>
@@ -794,6 +822,15 @@ Public Class ReadWriteLocker
             ' UnlockForReading decrements _ReadLockCount or raises events.
             If (_RunningThreadCount > 0) Then
                 SyncLock _SyncRoot
+                    SyncLock _ReadingThreadIds
+                        If _ReadingThreadIds.TryGetValue(currentThreadId, registeredCount) Then
+                            If (registeredCount = 0) Then
+                                _ReadingThreadIds.Remove(currentThreadId)
+                            Else
+                                _ReadingThreadIds(currentThreadId) = registeredCount - 1
+                            End If
+                        End If
+                    End SyncLock
                     Interlocked.Decrement(_RunningThreadCount)
                 End SyncLock
                 ' Called while _SyncWaiter is held, as Monitor.PulseAll requires.
@@ -952,8 +989,14 @@ Public Class ReadWriteLocker
 
             SyncLock _SyncRoot
                 ' _WriteThreadId keeps only the latest writer; the write check compares
-                ' against it to let the same thread re-enter.
+                ' against it to let the same thread re-enter. _LockedThreads counts each
+                ' thread's write locks as _AllEntered does.
                 _WriteThreadId = currentThreadId
+                If _LockedThreads.TryGetValue(currentThreadId, registeredCount) Then
+                    _LockedThreads(currentThreadId) = registeredCount + 1
+                Else
+                    _LockedThreads.Add(currentThreadId, 0)
+                End If
                 Interlocked.Increment(_RunningThreadCount)
             End SyncLock
 
@@ -973,7 +1016,15 @@ Public Class ReadWriteLocker
             If (_RunningThreadCount > 0) Then
                 Interlocked.Decrement(_RunningThreadCount)
                 '_WriteThreadId is needed for the writer - if it sets to the current running - not waiting writer it would be possible that a reader could lock again (if the reader runs faster in the dowhileloop on its next iteration than the outer SyncLock of the writer correctly set _ReadThreadId = NoThreadId again!) - which would make absolutely no sense! The reader should first lock after the current writing thread has finished.
-                _WriteThreadId = NoThreadId
+                ' The owner stays until the thread releases its last (outer) write lock.
+                SyncLock _SyncRoot
+                    If _LockedThreads.TryGetValue(currentThreadId, registeredCount) AndAlso (registeredCount > 0) Then
+                        _LockedThreads(currentThreadId) = registeredCount - 1
+                    Else
+                        _LockedThreads.Remove(currentThreadId)
+                        _WriteThreadId = NoThreadId
+                    End If
+                End SyncLock
                 PulseWaitingThreads()
             Else
                 Throw New SynchronizationLockException("Unbalanced acquire/release write lock detected.")
