@@ -55,7 +55,7 @@ Public Class FilterDefinition
     ''' searched.
     ''' </summary>
     Public Function ContainsName(ByVal name As String) As Boolean
-        For Each Filter In _Criteria
+        For Each Filter As FilterCriterion In _Criteria
             If Filter.FilterInfo.Name = name Then Return True
         Next
 
@@ -101,7 +101,7 @@ Public Class FilterDefinition
     Public Function Matches(ByVal item As Object) As Boolean
         Select Case Junction
             Case FilterJunction.JunctionAnd
-                For Each Filter In Criteria
+                For Each Filter As FilterCriterion In Criteria
                     If Filter.Matches(item) = False Then Return False
                 Next
                 For Each Definition In Definitions
@@ -110,7 +110,7 @@ Public Class FilterDefinition
                 Return True
 
             Case FilterJunction.JunctionOr
-                For Each Filter In Criteria
+                For Each Filter As FilterCriterion In Criteria
                     If Filter.Matches(item) Then Return True
                 Next
                 For Each Definition In Definitions

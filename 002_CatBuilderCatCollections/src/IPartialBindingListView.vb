@@ -20,7 +20,7 @@ Public Interface IPartialBindingListView
 	''' descending order based on the provided sort List Descriptions.
 	''' </summary>
 	''' <param name="sorts">A collection of Sort Descriptions to sort this list on.</param>
-	Sub ApplySort(ByVal sorts As System.ComponentModel.ListSortDescriptionCollection)
+	Overloads Sub ApplySort(ByVal sorts As System.ComponentModel.ListSortDescriptionCollection)
 
 	''' <summary>
 	''' Gets the Sort Descriptions by which this list is sorted.

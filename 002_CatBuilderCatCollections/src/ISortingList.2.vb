@@ -13,7 +13,7 @@ Imports System.Collections.Generic
 ''' </summary>
 <CLSCompliant(True)> _
 Public Interface ISortingList(Of T)
-	Inherits IBindingListView(Of T), IComparer(Of T), ISortingList, IDisposable
+	Inherits IBindingList(Of T), IComparer(Of T), ISortingList, IDisposable
 
 	''' <summary>
 	''' CommittingNew comes before the commit and can be cancelled through its args.
@@ -21,6 +21,7 @@ Public Interface ISortingList(Of T)
 	''' </summary>
 	Event CommittingNew(ByVal sender As Object, ByVal e As CommittingNewEventArgs(Of T))
 	Event CommittedNew(ByVal sender As Object, ByVal e As T)
+	Event AddingNew(ByVal sender As Object, ByVal e As SortingList(Of T).AddingNewItemEventArgs)
 	''' <summary>
 	''' These handlers receive the result ByRef, so a subscriber can supply it and report that
 	''' through HandledEventArgs.
@@ -43,9 +44,16 @@ Public Interface ISortingList(Of T)
 	''' </summary>
 	Function Insert(ByVal index As Integer, ByVal item As T) As Integer
 	Function Add(ByVal item As T) As Integer
-	Function Swap(ByVal srcIndex As Integer, ByVal destItem As T) As T
-	Function Swap(ByVal srcItem As T, ByVal destItem As T) As T
-	Function UpdateItem(ByVal item As T) As Boolean
+	Overloads Function Swap(ByVal srcIndex As Integer, ByVal destItem As T) As T
+	Overloads Function Swap(ByVal srcItem As T, ByVal destItem As T) As T
+	Overloads Function UpdateItem(ByVal item As T) As Boolean
+	Overloads Function AddSorted(ByVal value As T) As Integer
+	''' <summary>
+	''' RemoveAt, Remove and Clear report with a Boolean whether they changed the list.
+	''' </summary>
+	Shadows Function RemoveAt(ByVal index As Integer) As Boolean
+	Shadows Function Remove(ByVal item As T) As Boolean
+	Shadows Function Clear() As Boolean
 
 	''' <summary>
 	''' FilterPredicate and FilterDefinition are alternative ways to filter, alongside the

@@ -73,6 +73,8 @@ Public Interface ISortingList
 	''' </summary>
 	Function Swap(ByVal srcIndex As Integer, ByVal destIndex As Integer) As Boolean
 
+	Function AddSorted(ByVal value As Object) As Integer
+
 
 	''' <summary>
 	''' Returns if the filtering is in effect. If false, then either nothing is
@@ -131,7 +133,7 @@ Public Interface ISortingList
 	''' This method is intended for data binding and better exactly describes the transaction that
 	''' it works within.</para>
 	''' </remarks>
-	Sub CancelNew()
+	Overloads Sub CancelNew()
 
 	''' <summary>
 	''' End a new item being added to a list.
@@ -140,7 +142,7 @@ Public Interface ISortingList
 	''' <para>Basically a holder for DoCommitNew. Like CancelNew, it defines a specific transaction
 	''' on the list and is designed with data binding in mind.</para>
 	''' </remarks>
-	Sub EndNew()
+	Overloads Sub EndNew()
 
 	''' <summary>
 	''' BeginUpdating calls this when constructed and calls EndUpdate when disposed.

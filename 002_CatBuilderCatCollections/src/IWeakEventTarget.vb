@@ -15,6 +15,10 @@ Public Interface IWeakEventInterface(Of E As EventArgs)
 
 	ReadOnly Property Handler() As EventHandler(Of E)
 	ReadOnly Property Target() As Object
+	''' <summary>
+	''' True when the handler's target is the given object, or the given object is the wrapper itself.
+	''' </summary>
+	Function IsTarget(ByVal target As Object) As Boolean
 End Interface
 
 ''' <summary>
@@ -25,6 +29,7 @@ Public Interface IWeakListChangedEventInterface
 
 	ReadOnly Property Handler() As ListChangedEventHandler
 	ReadOnly Property Target() As Object
+	Function IsTarget(ByVal target As Object) As Boolean
 End Interface
 
 ''' <summary>
@@ -35,4 +40,5 @@ Public Interface IWeakPropertyChangedEventInterface
 
 	ReadOnly Property Handler() As PropertyChangedEventHandler
 	ReadOnly Property Target() As Object
+	Function IsTarget(ByVal target As Object) As Boolean
 End Interface

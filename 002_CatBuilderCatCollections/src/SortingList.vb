@@ -271,7 +271,7 @@ Public Class SortingList(Of T)
 
 #Region " Filtered / Sorted "
 
-    Public Property KeepSorted() As Boolean
+    Public Property KeepSorted() As Boolean Implements ISortingList.KeepSorted
         Get
             Return _KeepSorted
         End Get
@@ -285,7 +285,7 @@ Public Class SortingList(Of T)
         End Set
     End Property
 
-    Public Property KeepFiltered() As Boolean
+    Public Property KeepFiltered() As Boolean Implements ISortingList.KeepFiltered
         Get
             ' An open BeginSync forces filtering on even when KeepFiltered was set to False.
             Return _KeepFiltered OrElse _ModifyRequiresFiltering > 0
@@ -298,7 +298,7 @@ Public Class SortingList(Of T)
         End Set
     End Property
 
-    Public Property KeepSortedAndFiltered() As Boolean
+    Public Property KeepSortedAndFiltered() As Boolean Implements ISortingList.KeepSortedAndFiltered
         Get
             Return KeepSorted AndAlso KeepFiltered
         End Get
@@ -317,7 +317,7 @@ Public Class SortingList(Of T)
 
 #Region " Change Notification "
 
-    Public Property RaiseListChangedEvents() As Boolean
+    Public Property RaiseListChangedEvents() As Boolean Implements ISortingList.RaiseListChangedEvents
         Get
             ' This reads False for as long as a BeginUpdate is open, whatever the two flags hold.
             Return _RaiseEvents = 0 AndAlso (_RaiseListChangedNotifications OrElse _RaiseItemChangedNotifications)
@@ -345,7 +345,7 @@ Public Class SortingList(Of T)
     End Property
 
 
-    Private ReadOnly Property SupportsChangeNotification() As Boolean Implements IBindingList.SupportsChangeNotification
+    Private ReadOnly Property SupportsChangeNotification() As Boolean Implements IBindingList.SupportsChangeNotification, IPartialBindingList.SupportsChangeNotification
         Get
             ' assume if you can't raise item changed notifications
             '  that you don't support notifications of any kind 
@@ -367,7 +367,7 @@ Public Class SortingList(Of T)
             _AllowDuplicates = value
         End Set
     End Property
-    Public Property AllowAdd() As Boolean
+    Public Property AllowAdd() As Boolean Implements ISortingList.AllowAdd
         Get
             Return _AllowAdd
         End Get
@@ -435,11 +435,11 @@ Public Class SortingList(Of T)
 
 #Region " Modify Sync "
 
-    Public Function BeginSync() As Boolean Implements IPartialBindingList.BeginSync
+    Public Function BeginSync() As Boolean
         Return (Threading.Interlocked.Increment(_ModifyRequiresFiltering) = 1)
     End Function
 
-    Public Function EndSync() As Boolean Implements IPartialBindingList.EndSync
+    Public Function EndSync() As Boolean
         ' True means this call closed the outermost sync.
         Return (Threading.Interlocked.Decrement(_ModifyRequiresFiltering) = 0)
     End Function
@@ -549,7 +549,7 @@ Public Class SortingList(Of T)
         Return -1
     End Function
 
-    Public Function Insert(ByVal index As Integer, ByVal item As T) As Integer
+    Public Function Insert(ByVal index As Integer, ByVal item As T) As Integer Implements ISortingList(Of T).Insert
         If Not AllowAdd Then Return -1
         Return InsertInternal(index, item)
     End Function
@@ -676,7 +676,7 @@ Public Class SortingList(Of T)
         Return -1
     End Function
 
-    Public Function Move(ByVal srcIndex As Integer, ByVal destIndex As Integer) As Boolean Implements ISortingList(Of T).Move, IPartialBindingList.Move
+    Public Function Move(ByVal srcIndex As Integer, ByVal destIndex As Integer) As Boolean Implements ISortingList(Of T).Move
         ' Manual reordering is refused while KeepSorted is set, since it would break the sort
         ' order, and also when edits are not allowed.
         Return Not _KeepSorted AndAlso AllowEdit AndAlso MoveInternal(srcIndex, destIndex)
@@ -704,7 +704,7 @@ Public Class SortingList(Of T)
         Return False
     End Function
 
-    Public Function Swap(ByVal firstIndex As Integer, ByVal secondIndex As Integer) As Boolean Implements ISortingList(Of T).Swap, IPartialBindingList.Swap
+    Public Function Swap(ByVal firstIndex As Integer, ByVal secondIndex As Integer) As Boolean Implements ISortingList(Of T).Swap
         Return Not _KeepSorted AndAlso AllowEdit AndAlso SwapInternal(firstIndex, secondIndex)
     End Function
 
@@ -841,7 +841,7 @@ Public Class SortingList(Of T)
         Return -1
     End Function
 
-    Public Function UpdateItem(ByVal item As T) As Boolean Implements ISortingList(Of T).UpdateItem, IPartialBindingList.UpdateItem
+    Public Function UpdateItem(ByVal item As T) As Boolean Implements ISortingList(Of T).UpdateItem
         ' The pending new row is not in the stored list and is never repositioned.
         If NewLineAvailable AndAlso Object.Equals(item, NewLineItem) Then
             Return False
@@ -873,7 +873,7 @@ Public Class SortingList(Of T)
     ''' Returns True when the item was removed or moved, and OnItemChanged then skips its
     ''' ItemChanged notification.
     ''' </summary>
-    Public Function UpdateItem(ByVal index As Integer) As Boolean Implements IPartialBindingList.UpdateItem
+    Public Function UpdateItem(ByVal index As Integer) As Boolean Implements ISortingList.UpdateItem
         If index = NewLineIndex OrElse _List Is Nothing Then Return False
         Dim item As T = _List(index)
         If KeepFiltered AndAlso IsItemFiltered(item) Then
@@ -928,7 +928,7 @@ Public Class SortingList(Of T)
 
 #Region " IPartialList(Of T), IList(Of T), IList, ICollection(Of T), ICollection, IEnumerable(Of T), IEnumerable, IBindingList, ISortingList "
 
-    Public Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IPartialList(Of T).InsertRange
+    Public Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).InsertRange
         If _List Is Nothing Then Return
 
         ' With KeepSorted, the index is ignored and the items go through AddRange. Otherwise they
@@ -979,7 +979,7 @@ Public Class SortingList(Of T)
 
     End Sub
 
-    Public Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable) Implements IPartialList(Of T).InsertRange
+    Public Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).InsertRange
         If _List Is Nothing Then Return
 
         If _KeepSorted Then
@@ -1056,7 +1056,7 @@ Public Class SortingList(Of T)
     ''' <summary> Adds the elements of the specified collection to the end of the SortingList(Of T). </summary>
     ''' <param name="items">The collection whose elements should be added to the end of the SortingList(Of T). For Example System.Collections.Generic.IEnumerable(Of T).</param>
     ''' <remarks>Should be implemented as an O(n + m) operation rather than O(n * m)</remarks>
-    Public Sub AddRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IPartialList(Of T).AddRange
+    Public Sub AddRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).AddRange
         ' if the future item collection actually has data
         Dim hasItems As Boolean
         ' The source is enumerated twice, once to test for emptiness and once to add, so it must
@@ -1124,7 +1124,7 @@ Public Class SortingList(Of T)
     End Sub
 
 
-    Public Sub AddRange(ByVal items As System.Collections.IEnumerable) Implements IPartialList(Of T).AddRange
+    Public Sub AddRange(ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).AddRange
         Dim hasItems As Boolean
         Using disposableEnum As IDisposable = TryCast(items.GetEnumerator(), IDisposable)
             If disposableEnum Is Nothing Then
@@ -1199,7 +1199,7 @@ Public Class SortingList(Of T)
     ''' <summary> Removes the first occurrence of each item in the specified collection from the SortingList(Of T). </summary>
     ''' <param name="items">The items to remove from the SortingList(Of T).</param>
     ''' <remarks>Should be implemented as an O(n + m) operation rather than O(n * m)</remarks>
-    Public Sub RemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IPartialList(Of T).RemoveRange
+    Public Sub RemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).RemoveRange
         ' The removals run inside one update, so a single Reset is raised at the end if any of
         ' them changed the list.
         BeginUpdate()
@@ -1216,7 +1216,7 @@ Public Class SortingList(Of T)
         EndUpdate()
     End Sub
 
-    Public Sub RemoveRange(ByVal items As System.Collections.IEnumerable) Implements IPartialList(Of T).RemoveRange
+    Public Sub RemoveRange(ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).RemoveRange
 
         BeginUpdate()
 
@@ -1262,7 +1262,7 @@ Public Class SortingList(Of T)
 #Region " Bulk Modification Support "
 
     ''' <summary> Begins an Update Transaction </summary>
-    Public Sub BeginUpdate()
+    Public Sub BeginUpdate() Implements ISortingList.BeginUpdate
         ' BeforeListChanged is raised before the depth counter goes up, because
         ' OnBeforeListChanged stays silent while the counter is above zero. Only the outermost
         ' BeginUpdate therefore announces the Reset; nested calls just add depth.
@@ -1277,7 +1277,7 @@ Public Class SortingList(Of T)
     End Sub
 
     ''' <summary>Completes an Update Transaction</summary>
-    Public Sub EndUpdate()
+    Public Sub EndUpdate() Implements ISortingList.EndUpdate
         ' Only the call that brings the depth back to zero finishes the update. Item edits seen
         ' while the depth was above zero are settled by one full sort here, whether or not
         ' KeepSorted is set, because their positions were not tracked during the update.
@@ -1295,7 +1295,7 @@ Public Class SortingList(Of T)
         End If
     End Sub
 
-    Public Function BeginUpdatingItems() As System.IDisposable
+    Public Function BeginUpdatingItems() As System.IDisposable Implements ISortingList.BeginUpdatingItems
         Return New BeginUpdating(Me)
     End Function
 
@@ -1390,7 +1390,7 @@ Public Class SortingList(Of T)
 
 #End Region
 
-    Public Sub Reset()
+    Public Sub Reset() Implements ISortingList.Reset
         ' Raises the Reset pair without changing anything, so bound views re-read the list. Both
         ' are silent during an update.
         Me.OnBeforeListChanged(Me, New ListChangedEventArgs(System.ComponentModel.ListChangedType.Reset, -1))
@@ -1418,7 +1418,7 @@ Public Class SortingList(Of T)
         End Get
     End Property
 
-    Private ReadOnly Property SupportsAdvancedSorting() As Boolean Implements IBindingListView.SupportsAdvancedSorting
+    Private ReadOnly Property SupportsAdvancedSorting() As Boolean Implements IBindingListView.SupportsAdvancedSorting, IPartialBindingListView.SupportsAdvancedSorting
         Get
             Return True
         End Get
@@ -1771,7 +1771,7 @@ Public Class SortingList(Of T)
 
 #Region " Filter Methods and Properties "
 
-    Public ReadOnly Property IsFiltered() As Boolean
+    Public ReadOnly Property IsFiltered() As Boolean Implements ISortingList.IsFiltered
         Get
             Return _IsFiltered
         End Get
@@ -1782,13 +1782,13 @@ Public Class SortingList(Of T)
     '''           FilteredItems frequently.  </summary>
     ''' <value>Boolean</value>
     ''' <remarks></remarks>
-    Public ReadOnly Property HasFilteredItems() As Boolean
+    Public ReadOnly Property HasFilteredItems() As Boolean Implements ISortingList.HasFilteredItems
         Get
             Return _FilteredItems.Count > 0
         End Get
     End Property
 
-    Public Overridable ReadOnly Property HasFilter() As Boolean
+    Public Overridable ReadOnly Property HasFilter() As Boolean Implements ISortingList.HasFilter
         Get
             Return Not (_FilterDefinition Is Nothing AndAlso _FilterPredicate Is Nothing)
         End Get
@@ -1821,7 +1821,7 @@ Public Class SortingList(Of T)
 
 #Region " Type Safe and Non-Implemented Property Members "
 
-    Property FilterPredicate() As Predicate(Of T) Implements IFilterableList(Of T).FilterPredicate
+    Property FilterPredicate() As Predicate(Of T) Implements ISortingList(Of T).FilterPredicate
 
         Get
             ' While a definition is set, its predicate is reported here, although IsItemFiltered
@@ -1841,7 +1841,7 @@ Public Class SortingList(Of T)
 
     End Property
 
-    Property FilterDefinition() As FilterDefinition(Of T) Implements IFilterableList(Of T).FilterDefinition
+    Property FilterDefinition() As FilterDefinition(Of T) Implements ISortingList(Of T).FilterDefinition
 
         Get
             Return _FilterDefinition
@@ -1857,7 +1857,7 @@ Public Class SortingList(Of T)
 
 #End Region
 
-    Public ReadOnly Property SupportsFiltering() As Boolean Implements IBindingListView.SupportsFiltering
+    Public ReadOnly Property SupportsFiltering() As Boolean Implements IBindingListView.SupportsFiltering, IPartialBindingListView.SupportsFiltering
         Get
             Return True
         End Get
@@ -1868,7 +1868,7 @@ Public Class SortingList(Of T)
     ''' the definition does NOT match it; with a predicate, it is filtered out when the predicate
     ''' returns True. With neither set, nothing is filtered.
     ''' </summary>
-    Public Function IsItemFiltered(ByVal item As T) As Boolean
+    Public Function IsItemFiltered(ByVal item As T) As Boolean Implements ISortingList(Of T).IsItemFiltered
         If _FilterDefinition IsNot Nothing Then
             Return Not _FilterDefinition.Matches(item)
         Else
@@ -2096,7 +2096,7 @@ Public Class SortingList(Of T)
         End Set
     End Property
 
-    Private ReadOnly Property AllowNewLine() As Boolean
+    Private ReadOnly Property AllowNewLine() As Boolean Implements IPartialBindingList.AllowNew
 
         Get
             Return AllowNew
@@ -2105,7 +2105,7 @@ Public Class SortingList(Of T)
     End Property
 
     Private _NewLineItem As T
-    Public ReadOnly Property NewLineAvailable() As Boolean
+    Public ReadOnly Property NewLineAvailable() As Boolean Implements ISortingList.NewLineAvailable
         Get
             Return AllowNew AndAlso _NewLineItem IsNot Nothing
         End Get
@@ -2170,7 +2170,7 @@ Public Class SortingList(Of T)
 
     End Function
 
-    Private Function AddNewItem() As Object Implements IBindingList.AddNew
+    Private Function AddNewItem() As Object Implements IBindingList.AddNew, IPartialBindingList.AddNew
         Return AddNew()
     End Function
 
@@ -2204,7 +2204,7 @@ Public Class SortingList(Of T)
     End Sub
 
 
-    Public Sub EndNew(ByVal itemIndex As Integer) Implements ISortingList(Of T).EndNew, System.ComponentModel.ICancelAddNew.EndNew
+    Public Sub EndNew(ByVal itemIndex As Integer) Implements ISortingList(Of T).EndNew
         If itemIndex = NewLineIndex Then EndNew()
     End Sub
 
@@ -2399,7 +2399,7 @@ Public Class SortingList(Of T)
 
     'ListChanged and BeforeListChanged need to be public when declared with a type parameter for their argument
     Public Event ListChanged(ByVal Sender As Object, ByVal e As ListChangedEventArgs) Implements IBindingList.ListChanged
-    Public Event BeforeListChanged(ByVal Sender As Object, ByVal e As ListChangedEventArgs) Implements IBeforeAndAfterListChangedEvents.BeforeListChanged
+    Public Event BeforeListChanged(ByVal Sender As Object, ByVal e As ListChangedEventArgs) Implements IAdvancedListChangedEvents.BeforeListChanged
     Private Event AfterListChanged(ByVal Sender As Object, ByVal e As ListChangedEventArgs) Implements IListChangedEvents.ListChanged
 
     ''' <summary>

@@ -8,7 +8,7 @@ Imports Cat.Builder.CatCollections.ListBase.FilterHelper
 
 <CLSCompliant(True)>
 Partial Public MustInherit Class ThreadSafeViewBase(Of T)
-    Inherits NonThreadSafeView(Of T)
+    Implements NonThreadSafeView(Of T)
     Implements ISortingList(Of T)
     Implements IBindingListView
     Implements IDisposable
@@ -501,7 +501,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " Events and Private Member Variables "
 
-    Public Event BeforeListChanged As System.ComponentModel.ListChangedEventHandler
+    Public Event BeforeListChanged As System.ComponentModel.ListChangedEventHandler Implements IAdvancedListChangedEvents.BeforeListChanged
     ''' <summary>
     ''' This is the IBindingList.ListChanged event, kept private so binding clients reach it
     ''' only through the interface.
@@ -527,7 +527,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' </summary>
     Private WithEvents _Lock As ReadWriteLocker
 
-    Public Property Lock() As ReadWriteLocker
+    Public Property Lock() As ReadWriteLocker Implements NonThreadSafeView.Lock
         Get
             Return _Lock
         End Get
@@ -630,14 +630,14 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         GC.SuppressFinalize(Me)
     End Sub
 
-    Public Overridable Shadows Function Compare(ByVal lhs As T, ByVal rhs As T) As Integer
+    Public Overridable Shadows Function Compare(ByVal lhs As T, ByVal rhs As T) As Integer Implements IComparer(Of T).Compare
         ' Forwards to ExternalCollection without taking this view's lock.
         Return ExternalCollection.Compare(lhs, rhs)
     End Function
 
 #Region " SortingList Properties "
 
-    Public Property BufferChanges() As Boolean Implements ISortingList(Of T).BufferChanges
+    Public Property BufferChanges() As Boolean
         Get
             Try
                 LockForReading()
@@ -655,7 +655,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Set
     End Property
-    Public Property BufferInternalChanges() As Boolean Implements ISortingList(Of T).BufferInternalChanges
+    Public Property BufferInternalChanges() As Boolean
         Get
             Try
                 LockForReading()
@@ -728,7 +728,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Set
     End Property
 
-    Public ReadOnly Property SupportsChangeNotification() As Boolean Implements System.ComponentModel.IBindingList.SupportsChangeNotification
+    Public ReadOnly Property SupportsChangeNotification() As Boolean Implements System.ComponentModel.IBindingList.SupportsChangeNotification, IPartialBindingList.SupportsChangeNotification
         Get
             Try
                 LockForReading()
@@ -805,7 +805,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' Fixed size only when both adding and removing are disallowed; AllowNew is not
     ''' considered.
     ''' </summary>
-    Public ReadOnly Property IsFixedSize() As Boolean Implements ISortingList(Of T).IsFixedSize, System.Collections.IList.IsFixedSize
+    Public ReadOnly Property IsFixedSize() As Boolean Implements System.Collections.IList.IsFixedSize
         Get
             Try
                 LockForReading()
@@ -829,7 +829,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public Property NewLineValidToCommit() As Boolean Implements ISortingList(Of T).NewLineValidToCommit
+    Public Property NewLineValidToCommit() As Boolean
 
         Get
             Try
@@ -914,7 +914,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " IEnumerable Methods "
 
-    Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of T) Implements ISortingList(Of T).GetEnumerator, System.Collections.Generic.IEnumerable(Of T).GetEnumerator
+    Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of T) Implements System.Collections.Generic.IEnumerable(Of T).GetEnumerator
         Return New ThreadSafeViewEnumerator(Me)
     End Function
 
@@ -926,7 +926,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " IList Methods "
 
-    Public Overloads Function IndexOf(ByVal item As T) As Integer Implements ISortingList(Of T).IndexOf, System.Collections.Generic.IList(Of T).IndexOf
+    Public Overloads Function IndexOf(ByVal item As T) As Integer Implements System.Collections.Generic.IList(Of T).IndexOf
         Try
             LockForReading()
             Return InternalIndexOf(item)
@@ -956,7 +956,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForReading()
         End Try
     End Function
-    Public Overloads Function Contains(ByVal item As T) As Boolean Implements ISortingList(Of T).Contains, System.Collections.Generic.ICollection(Of T).Contains
+    Public Overloads Function Contains(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Contains
         Try
             LockForReading()
             Return InternalContains(item)
@@ -989,7 +989,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' <summary>
     ''' Unlike IndexOf(Object), Nothing is not mapped to a default and gives -1.
     ''' </summary>
-    Public Overloads Function IndexOfIdentical(ByVal item As Object) As Integer Implements ISortingList(Of T).IndexOfIdentical
+    Public Overloads Function IndexOfIdentical(ByVal item As Object) As Integer
         If TypeOf item Is T Then
             Return IndexOfIdentical(DirectCast(item, T))
         Else
@@ -1007,7 +1007,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' <summary>
     ''' Nothing and objects that are not a T give False without taking the lock.
     ''' </summary>
-    Public Overloads Function ContainsIdentical(ByVal item As Object) As Boolean Implements ISortingList(Of T).ContainsIdentical
+    Public Overloads Function ContainsIdentical(ByVal item As Object) As Boolean
         Return (TypeOf item Is T) AndAlso ContainsIdentical(DirectCast(item, T))
     End Function
 
@@ -1022,7 +1022,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' <summary>
     ''' Nothing returns T's default without searching; other objects that are not a T throw.
     ''' </summary>
-    Public Overloads Function GetIdentical(ByVal item As Object) As T Implements ISortingList(Of T).GetIdentical
+    Public Overloads Function GetIdentical(ByVal item As Object) As T
         If TypeOf item Is T Then
             Return GetIdentical(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
@@ -1044,7 +1044,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' Nothing returns a new empty list without searching; other objects that are not a T
     ''' throw.
     ''' </summary>
-    Public Overloads Function GetIdenticals(ByVal item As Object) As IList(Of T) Implements ISortingList(Of T).GetIdenticals
+    Public Overloads Function GetIdenticals(ByVal item As Object) As IList(Of T)
         If TypeOf item Is T Then
             Return GetIdenticals(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
@@ -1130,7 +1130,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Function
-    Public Overloads Function Swap(ByVal srcIndex As Integer, ByVal destItem As Object) As T Implements ISortingList(Of T).Swap
+    Public Overloads Function Swap(ByVal srcIndex As Integer, ByVal destItem As Object) As T
         If TypeOf destItem Is T Then
             Swap(srcIndex, DirectCast(destItem, T))
         ElseIf destItem IsNot Nothing Then
@@ -1147,7 +1147,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Function
-    Public Overloads Function Swap(ByVal srcItem As Object, ByVal destItem As Object) As T Implements ISortingList(Of T).Swap
+    Public Overloads Function Swap(ByVal srcItem As Object, ByVal destItem As Object) As T
         If (TypeOf srcItem Is T AndAlso TypeOf destItem Is T) Then
             Swap(DirectCast(srcItem, T), DirectCast(destItem, T))
         ElseIf destItem IsNot Nothing Then
@@ -1225,7 +1225,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Function
-    Public Overloads Function RemoveIdentical(ByVal item As Object) As Integer Implements ISortingList(Of T).RemoveIdentical
+    Public Overloads Function RemoveIdentical(ByVal item As Object) As Integer
         If TypeOf item Is T Then
             RemoveIdentical(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
@@ -1250,7 +1250,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " AddRange and RemoveRange Methods "
 
-    Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T))
+    Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).InsertRange
         Dim newIndex As Integer = index
         Try
             LockForWriting()
@@ -1259,7 +1259,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Sub
-    Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable)
+    Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).InsertRange
         Dim newIndex As Integer = index
         Try
             LockForWriting()
@@ -1269,7 +1269,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Try
     End Sub
 
-    Public Overloads Sub AddRange(ByVal items As System.Collections.Generic.IEnumerable(Of T))
+    Public Overloads Sub AddRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).AddRange
         Try
             LockForWriting()
             InternalAddRange(items)
@@ -1277,7 +1277,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Sub
-    Public Overloads Sub AddRange(ByVal items As System.Collections.IEnumerable)
+    Public Overloads Sub AddRange(ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).AddRange
         Try
             LockForWriting()
             InternalAddRange(items)
@@ -1286,7 +1286,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Try
     End Sub
 
-    Public Overloads Sub RemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T))
+    Public Overloads Sub RemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).RemoveRange
         Try
             LockForWriting()
             InternalRemoveRange(items)
@@ -1294,7 +1294,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Sub
-    Public Overloads Sub RemoveRange(ByVal items As System.Collections.IEnumerable)
+    Public Overloads Sub RemoveRange(ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).RemoveRange
         Try
             LockForWriting()
             InternalRemoveRange(items)
@@ -1318,7 +1318,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " CopyTo Array Methods "
 
-    Public Sub CopyTo(ByVal array As T(), ByVal arrayIndex As Integer) Implements ISortingList(Of T).CopyTo, System.Collections.Generic.ICollection(Of T).CopyTo
+    Public Sub CopyTo(ByVal array As T(), ByVal arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of T).CopyTo
         ' Copies from ExternalCollection directly, without taking this view's lock.
         ExternalCollection.CopyTo(array, arrayIndex)
     End Sub
@@ -1330,7 +1330,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " Sorting Methods "
 
-    Public ReadOnly Property SupportsSorting() As Boolean Implements System.ComponentModel.IBindingList.SupportsSorting
+    Public ReadOnly Property SupportsSorting() As Boolean Implements System.ComponentModel.IBindingList.SupportsSorting, IPartialBindingList.SupportsSorting
         Get
             Try
                 LockForReading()
@@ -1340,7 +1340,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property SupportsAdvancedSorting() As Boolean Implements System.ComponentModel.IBindingListView.SupportsAdvancedSorting
+    Public ReadOnly Property SupportsAdvancedSorting() As Boolean Implements System.ComponentModel.IBindingListView.SupportsAdvancedSorting, IPartialBindingListView.SupportsAdvancedSorting
         Get
             Try
                 LockForReading()
@@ -1350,7 +1350,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property IsSorted() As Boolean Implements System.ComponentModel.IBindingList.IsSorted
+    Public ReadOnly Property IsSorted() As Boolean Implements System.ComponentModel.IBindingList.IsSorted, IPartialBindingList.IsSorted
         Get
             Try
                 LockForReading()
@@ -1360,7 +1360,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property SortProperty() As System.ComponentModel.PropertyDescriptor Implements System.ComponentModel.IBindingList.SortProperty
+    Public ReadOnly Property SortProperty() As System.ComponentModel.PropertyDescriptor Implements System.ComponentModel.IBindingList.SortProperty, IPartialBindingList.SortProperty
         Get
             Try
                 LockForReading()
@@ -1370,7 +1370,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property SortDirection() As System.ComponentModel.ListSortDirection Implements System.ComponentModel.IBindingList.SortDirection
+    Public ReadOnly Property SortDirection() As System.ComponentModel.ListSortDirection Implements System.ComponentModel.IBindingList.SortDirection, IPartialBindingList.SortDirection
         Get
             Try
                 LockForReading()
@@ -1380,7 +1380,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property SortDescriptions() As System.ComponentModel.ListSortDescriptionCollection Implements System.ComponentModel.IBindingListView.SortDescriptions
+    Public ReadOnly Property SortDescriptions() As System.ComponentModel.ListSortDescriptionCollection Implements System.ComponentModel.IBindingListView.SortDescriptions, IPartialBindingListView.SortDescriptions
         Get
             Try
                 LockForReading()
@@ -1468,7 +1468,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    Public ReadOnly Property SupportsFiltering() As Boolean Implements System.ComponentModel.IBindingListView.SupportsFiltering
+    Public ReadOnly Property SupportsFiltering() As Boolean Implements System.ComponentModel.IBindingListView.SupportsFiltering, IPartialBindingListView.SupportsFiltering
         Get
             Try
                 LockForReading()
@@ -1514,7 +1514,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Set
     End Property
-    Public Property Filter() As String Implements System.ComponentModel.IBindingListView.Filter
+    Public Property Filter() As String Implements System.ComponentModel.IBindingListView.Filter, IPartialBindingList.Filter
         Get
             Try
                 LockForReading()
@@ -1545,7 +1545,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " Find Methods "
 
-    Public ReadOnly Property SupportsSearching() As Boolean Implements System.ComponentModel.IBindingList.SupportsSearching
+    Public ReadOnly Property SupportsSearching() As Boolean Implements System.ComponentModel.IBindingList.SupportsSearching, IPartialBindingList.SupportsSearching
         Get
             Try
                 LockForReading()
@@ -1587,7 +1587,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Set
     End Property
-    Private ReadOnly Property AllowNewLine() As Boolean Implements System.ComponentModel.IBindingList.AllowNew
+    Private ReadOnly Property AllowNewLine() As Boolean Implements System.ComponentModel.IBindingList.AllowNew, IPartialBindingList.AllowNew
         Get
             Return AllowNew
         End Get
@@ -1648,7 +1648,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             UnlockForWriting()
         End Try
     End Function
-    Private Function AddNewItem() As Object Implements System.ComponentModel.IBindingList.AddNew
+    Private Function AddNewItem() As Object Implements System.ComponentModel.IBindingList.AddNew, IPartialBindingList.AddNew
         Return AddNew()
     End Function
 
@@ -1822,7 +1822,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 
 #Region " ThreadSafe Other Methods "
 
-    Public Property RaiseListChangedEvents() As Boolean
+    Public Property RaiseListChangedEvents() As Boolean Implements ISortingList.RaiseListChangedEvents
         Get
             LockForReading()
 
@@ -1843,7 +1843,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Set
     End Property
 
-    Public Property ThreadToRunOn() As System.ComponentModel.ISynchronizeInvoke
+    Public Property ThreadToRunOn() As System.ComponentModel.ISynchronizeInvoke Implements NonThreadSafeView.ThreadToRunOn
         Get
             Return _ThreadToRunOn
         End Get

@@ -65,6 +65,13 @@ Public Class WeakTarget(Of T As Class, E As EventArgs)
 		End If
 	End Sub
 
+	''' <summary>
+	''' A dead wrapper unregisters with its own delegate, whose target is the wrapper itself.
+	''' </summary>
+	Public Function IsTarget(ByVal target As Object) As Boolean Implements IWeakEventInterface(Of E).IsTarget
+		Return Object.ReferenceEquals(target, Me) OrElse Object.ReferenceEquals(target, Me.Target)
+	End Function
+
 	Public Sub Dispose() Implements IDisposable.Dispose
 		_Target.Dispose()
 		_Target = Nothing

@@ -66,6 +66,13 @@ Public Class WeakPropertyChangedTarget(Of T As Class)
 		End If
 	End Sub
 
+	''' <summary>
+	''' A dead wrapper unregisters with its own delegate, whose target is the wrapper itself.
+	''' </summary>
+	Public Function IsTarget(ByVal target As Object) As Boolean Implements IWeakPropertyChangedEventInterface.IsTarget
+		Return Object.ReferenceEquals(target, Me) OrElse Object.ReferenceEquals(target, Me.Target)
+	End Function
+
 	Public Sub Dispose() Implements IDisposable.Dispose
 		_Target.Dispose()
 		_Target = Nothing
