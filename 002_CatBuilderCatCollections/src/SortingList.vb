@@ -48,7 +48,7 @@ Public Class SortingList(Of T)
     Private _IsFiltered As Boolean = False
     Private _CouldBeSorted As Boolean = False
     ''' <summary>
-    ''' Set by every change and cleared by BeginUpdate, so EndUpdate can tell whether to raise a
+    ''' Set by every change and cleared by the outermost BeginUpdate, so EndUpdate can tell whether to raise a
     ''' Reset.
     ''' </summary>
     Private _ChangeOccured As Boolean = False
@@ -465,7 +465,7 @@ Public Class SortingList(Of T)
                 ' "Identical" means equal under every current sort level, or Equals. Distinct
                 ' objects with the same sort values therefore match. Only stored items are
                 ' scanned.
-                If Compare(item, Me(i)) = 0 OrElse Object.Equals(item, Me(i)) Then
+                If IsIdentical(item, Me(i)) Then
                     Return i
                 End If
             Next
@@ -473,6 +473,17 @@ Public Class SortingList(Of T)
 
         Return -1
 
+    End Function
+
+    ''' <summary>
+    ''' With no sort level and an item that is not IComparable, Compare ties every pair, so only
+    ''' Equals tells identical items apart.
+    ''' </summary>
+    Private Function IsIdentical(ByVal item As T, ByVal other As T) As Boolean
+        If (_CombinedSortDescriptions Is Nothing OrElse _CombinedSortDescriptions.Count = 0) AndAlso Not TypeOf item Is IComparable Then
+            Return Object.Equals(item, other)
+        End If
+        Return Compare(item, other) = 0 OrElse Object.Equals(item, other)
     End Function
 
     Public Function ContainsIdentical(ByVal item As T) As Boolean Implements ISortingList(Of T).ContainsIdentical
@@ -491,7 +502,7 @@ Public Class SortingList(Of T)
 
         If Not _List Is Nothing Then
             For i As Integer = 0 To _List.Count - 1
-                If Compare(item, Me(i)) = 0 OrElse Object.Equals(item, Me(i)) Then
+                If IsIdentical(item, Me(i)) Then
                     Return Me(i)
                 End If
             Next
@@ -508,7 +519,7 @@ Public Class SortingList(Of T)
 
         If Not _List Is Nothing Then
             For i As Integer = 0 To _List.Count - 1
-                If Compare(item, Me(i)) = 0 OrElse Object.Equals(item, Me(i)) Then
+                If IsIdentical(item, Me(i)) Then
                     foundItems.Add(Me(i))
                 End If
             Next
@@ -645,7 +656,8 @@ Public Class SortingList(Of T)
         _IsFiltered = KeepFiltered
         _CouldBeSorted = False
 
-        Return _List.Count - 1
+        ' index is the appended item's position, or -1 when the filter held it back.
+        Return index
     End Function
 
     Private Sub AddGeneric(ByVal item As T) Implements System.Collections.Generic.ICollection(Of T).Add
@@ -724,11 +736,8 @@ Public Class SortingList(Of T)
                 Dim firstItem As T = _List(firstIndex)
                 Dim secondItem As T = _List(secondIndex)
 
-                _List.RemoveAt(firstIndex)
-                _List.RemoveAt(secondIndex)
-
-                _List.Insert(secondIndex, firstItem)
-                _List.Insert(firstIndex, secondItem)
+                _List(secondIndex) = firstItem
+                _List(firstIndex) = secondItem
                 OnListChanged(Me, New ListChangedEventArgs(System.ComponentModel.ListChangedType.ItemMoved, firstIndex, secondIndex))
                 OnListChanged(Me, New ListChangedEventArgs(System.ComponentModel.ListChangedType.ItemMoved, secondIndex, firstIndex))
                 _ChangeOccured = True
@@ -816,10 +825,12 @@ Public Class SortingList(Of T)
             If NewLineItem IsNot Nothing AndAlso Object.Equals(item, NewLineItem) Then
                 NewLineItem = Nothing
                 Me._ChangeOccured = True
+            Else
+                Return False
             End If
         End If
 
-        ' Returns True whether or not anything was removed.
+        ' Returns True when a stored item or the pending row was removed.
         Return True
 
 
@@ -856,9 +867,14 @@ Public Class SortingList(Of T)
             Dim newIndex As Integer
             Dim oldIndex As Integer
 
-            ' find the necessary indexes to move
-            newIndex = GetSortIndex(item)
+            ' find the necessary indexes to move; the item is taken out while its sort index is
+            '  found, because MoveInternal expects the position after removal
             oldIndex = IndexOf(item)
+            If oldIndex >= 0 AndAlso oldIndex < _List.Count Then
+                _List.RemoveAt(oldIndex)
+                newIndex = GetSortIndex(item)
+                _List.Insert(oldIndex, item)
+            End If
 
             ' if the sorted position has changed,
             '  move the item
@@ -885,8 +901,10 @@ Public Class SortingList(Of T)
             Dim newIndex As Integer
             Dim oldIndex As Integer
 
-            ' find the necessary indexes to move
-            newIndex = GetSortIndex(_List(index))
+            ' find the necessary indexes to move, with the item taken out as above
+            _List.RemoveAt(index)
+            newIndex = GetSortIndex(item)
+            _List.Insert(index, item)
             oldIndex = index
 
             ' if the sorted position has changed,
@@ -947,6 +965,11 @@ Public Class SortingList(Of T)
 
                 Do While inEnum.MoveNext()
                     item = inEnum.Current
+                    ' Items that fail the filter are held back, as Add does.
+                    If KeepFiltered AndAlso IsItemFiltered(item) Then
+                        If _ModifyRequiresFiltering = 0 Then _FilteredItems.Add(item)
+                        Continue Do
+                    End If
                     If listIndex <= _List.Count Then
                         If _IsSorted AndAlso _KeepSorted Then
                             _IsSorted = (listIndex = Me.GetSortIndex(item))
@@ -960,6 +983,7 @@ Public Class SortingList(Of T)
 
                         Me._List.Add(item)
                     End If
+                    WireItem(item)
                     _ChangeOccured = True
                     listIndex += 1
                 Loop
@@ -998,6 +1022,11 @@ Public Class SortingList(Of T)
                     itemObj = inEnum.Current
                     ' Items of another type are skipped.
                     If TypeOf itemObj Is T Then
+                        ' Items that fail the filter are held back, as Add does.
+                        If KeepFiltered AndAlso IsItemFiltered(CType(itemObj, T)) Then
+                            If _ModifyRequiresFiltering = 0 Then _FilteredItems.Add(CType(itemObj, T))
+                            Continue Do
+                        End If
                         If listIndex <= _List.Count Then
                             If _IsSorted AndAlso _KeepSorted Then
                                 _IsSorted = (listIndex = Me.GetSortIndex(CType(itemObj, T)))
@@ -1009,6 +1038,7 @@ Public Class SortingList(Of T)
                             End If
                             Me._List.Add(CType(itemObj, T))
                         End If
+                        WireItem(CType(itemObj, T))
                         _ChangeOccured = True
                         listIndex += 1
                     End If
@@ -1079,6 +1109,11 @@ Public Class SortingList(Of T)
 
                     ' so this part is a little confusing 
                     item = inEnum.Current
+                    ' Items that fail the filter are held back, as Add does.
+                    If KeepFiltered AndAlso IsItemFiltered(item) Then
+                        If _ModifyRequiresFiltering = 0 Then _FilteredItems.Add(item)
+                        Continue Do
+                    End If
                     ' if we're sorted
                     If _IsSorted AndAlso _KeepSorted Then
                         ' find where our next working item should be inserted
@@ -1106,6 +1141,7 @@ Public Class SortingList(Of T)
                         _IsSorted = False
                     End If
 
+                    WireItem(item)
                     _ChangeOccured = True
                 Loop
 
@@ -1153,6 +1189,11 @@ Public Class SortingList(Of T)
                     ' Items of another type throw InvalidCastException here, unlike
                     ' InsertRange(IEnumerable), which skips them.
                     item = CType(itemObj, T)
+                    ' Items that fail the filter are held back, as Add does.
+                    If KeepFiltered AndAlso IsItemFiltered(item) Then
+                        If _ModifyRequiresFiltering = 0 Then _FilteredItems.Add(item)
+                        Continue Do
+                    End If
 
                     ' if we're sorted
                     If _IsSorted AndAlso _KeepSorted Then
@@ -1181,6 +1222,7 @@ Public Class SortingList(Of T)
                         _IsSorted = False
                     End If
 
+                    WireItem(item)
                     _ChangeOccured = True
                 Loop
             Finally
@@ -1268,10 +1310,9 @@ Public Class SortingList(Of T)
         ' BeginUpdate therefore announces the Reset; nested calls just add depth.
         Me.OnBeforeListChanged(Me, New ListChangedEventArgs(System.ComponentModel.ListChangedType.Reset, -1))
 
-        Threading.Interlocked.Increment(_RaiseEvents)
-        ' Every BeginUpdate, nested or not, clears the change flag. EndUpdate raises the closing
-        ' Reset only when something inside set the flag again.
-        Me._ChangeOccured = False
+        ' Only the outermost BeginUpdate clears the change flag, so a change made before a nested
+        ' update still gives the closing Reset.
+        If Threading.Interlocked.Increment(_RaiseEvents) = 1 Then Me._ChangeOccured = False
 
 
     End Sub
@@ -1649,6 +1690,7 @@ Public Class SortingList(Of T)
                 If UniqueSortSortDescriptions(index) Is SortDescriptions AndAlso _
                    UniqueSortMasterSortDescriptions(index) Is Me.MasterSortDescription Then
 
+                    Dim combined As ListSortDescriptionCollection = UniqueSortCombinedDescriptions(index)
                     'we have this descriptor, before we return it, see if 
                     '  it shouldn't be "bubbled up". Since we are already 
                     '  doing a linear search, we might as well bubble it
@@ -1668,13 +1710,15 @@ Public Class SortingList(Of T)
                         UniqueSortCombinedDescriptions.RemoveAt(index)
                     End If
 
-                    Return UniqueSortSortDescriptions(index)
+                    Return combined
 
                 End If
             Next index
             ' Once more than 80 combined entries are held, the oldest are dropped so that 70
             ' remain. Example: at 85 entries, the first 15 are removed.
             If UniqueSortCombinedDescriptions.Count > 80 Then
+                UniqueSortSortDescriptions.RemoveRange(0, UniqueSortCombinedDescriptions.Count - 70)
+                UniqueSortMasterSortDescriptions.RemoveRange(0, UniqueSortCombinedDescriptions.Count - 70)
                 UniqueSortCombinedDescriptions.RemoveRange(0, UniqueSortCombinedDescriptions.Count - 70)
             End If
         End SyncLock
@@ -1824,10 +1868,11 @@ Public Class SortingList(Of T)
     Property FilterPredicate() As Predicate(Of T) Implements ISortingList(Of T).FilterPredicate
 
         Get
-            ' While a definition is set, its predicate is reported here, although IsItemFiltered
-            ' uses Matches for it.
+            ' While a definition is set, a predicate in the predicate sense is reported here: True
+            ' for an item the definition does not match, as IsItemFiltered has it.
             If _FilterDefinition IsNot Nothing Then
-                Return _FilterDefinition.Predicate
+                Dim definition As FilterDefinition(Of T) = _FilterDefinition
+                Return Function(item As T) Not definition.Matches(item)
             End If
             Return _FilterPredicate
         End Get
@@ -1942,7 +1987,7 @@ Public Class SortingList(Of T)
         ' manifest an enumerator for...reason
         '  perhaps to enforce a fixed wait state required at some point
         '  perhaps to validate each move
-        Using e As List(Of T).Enumerator = oldFilteredItems.GetEnumerator
+        Using e As IEnumerator(Of T) = oldFilteredItems.GetEnumerator
             Dim item As T
 
             While e.MoveNext
@@ -2150,7 +2195,7 @@ Public Class SortingList(Of T)
     Public Overridable Shadows Function AddNew( _
            ByVal Item As T _
     ) As T Implements ISortingList(Of T).AddNew
-        Dim e As New AddingNewItemEventArgs()
+        Dim e As New AddingNewItemEventArgs(Item)
         OnAddingNew(e)
         ' Without a handler-supplied item, a throwaway BindingList(Of T) creates one, which needs
         ' T to have a public parameterless constructor. The item is held only as the pending row
@@ -2162,8 +2207,8 @@ Public Class SortingList(Of T)
 
         ' An existing pending row is replaced without any notification.
         _NewLineItem = e.NewItem
-        ' EndNew invokes this predicate, so a handler must supply NewItemValidMethod for the row
-        ' to be committed.
+        ' EndNew invokes this predicate when a handler supplied NewItemValidMethod; without one
+        ' the row is committed.
         _NewLineValid = e.NewItemValidMethod
 
         Return NewLineItem
@@ -2217,7 +2262,7 @@ Public Class SortingList(Of T)
             ' Commits only when adding is allowed and the pending row passes its validity
             ' predicate; otherwise the row stays pending.
             If AllowAdd AndAlso NewLineAvailable AndAlso Not _
-                _NewLineItem Is Nothing AndAlso _NewLineValid.Invoke(_NewLineItem) Then
+                _NewLineItem Is Nothing AndAlso (_NewLineValid Is Nothing OrElse _NewLineValid.Invoke(_NewLineItem)) Then
 
                 Dim eNewItem As CommittingNewEventArgs(Of T) = New CommittingNewEventArgs(Of T)(Me._NewLineItem, False)
 
