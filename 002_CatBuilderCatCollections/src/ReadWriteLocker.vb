@@ -196,12 +196,25 @@ Public Class ReadWriteLocker
         End Get
     End Property
 
+    ''' <summary>
+    ''' True while the calling thread holds a read or a write lock on this instance.
+    ''' </summary>
     Public Function IsCurrentThreadLockedForReading() As Boolean Implements IReadWriteLocker.IsCurrentThreadLockedForReading
-        Return True
+        Dim __currentThreadId As Integer = Threading.Thread.CurrentThread.ManagedThreadId
+        SyncLock Me._SyncRoot
+            SyncLock Me._ReadingThreadIds
+                Return Me._ReadingThreadIds.ContainsKey(__currentThreadId) OrElse Me._LockedThreads.ContainsKey(__currentThreadId)
+            End SyncLock
+        End SyncLock
     End Function
 
+    ''' <summary>
+    ''' True while the calling thread holds a write lock on this instance.
+    ''' </summary>
     Public Function IsCurrentThreadLockedForWriting() As Boolean Implements IReadWriteLocker.IsCurrentThreadLockedForWriting
-        Return True
+        SyncLock Me._SyncRoot
+            Return Me._LockedThreads.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId)
+        End SyncLock
     End Function
 
 #End Region
@@ -591,6 +604,16 @@ Public Class ReadWriteLocker
             ' SynchronizationLockException.
             If Me._RunningThreadCount > 0 Then
                 SyncLock Me._SyncRoot
+                    ' The thread leaves the readers as it leaves _AllEntered.
+                    SyncLock Me._ReadingThreadIds
+                        If Me._ReadingThreadIds.TryGetValue(__currentThreadId, __weight) = True Then
+                            If __weight = 0 Then
+                                Me._ReadingThreadIds.Remove(__currentThreadId)
+                            Else
+                                Me._ReadingThreadIds.Item(__currentThreadId) = __weight - 1
+                            End If
+                        End If
+                    End SyncLock
                     Threading.Interlocked.Decrement(Me._RunningThreadCount)
                 End SyncLock
 
@@ -735,6 +758,12 @@ Public Class ReadWriteLocker
                 ' Ownership is recorded only after waiting ends. A pending writer therefore never
                 ' appears as owner.
                 Me._WriteThreadId = __currentThreadId
+                ' _LockedThreads counts each thread's write locks as _AllEntered does.
+                If Me._LockedThreads.TryGetValue(__currentThreadId, __weight) = True Then
+                    Me._LockedThreads.Item(__currentThreadId) = __weight + 1
+                Else
+                    Me._LockedThreads.Add(__currentThreadId, 0)
+                End If
                 Threading.Interlocked.Increment(Me._RunningThreadCount)
             End SyncLock
             Threading.Interlocked.Increment(Me._UnlockedThreadCount)
@@ -753,8 +782,16 @@ Public Class ReadWriteLocker
             ' Throws SynchronizationLockException when no lock was granted.
             If Me._RunningThreadCount > 0 Then
                 Threading.Interlocked.Decrement(Me._RunningThreadCount)
-                ' Clears the owner before pulsing, so woken threads see the write as released.
-                Me._WriteThreadId = NoThreadId
+                ' Clears the owner before pulsing, so woken threads see the write as released. The
+                ' owner stays until the thread releases its last (outer) write lock.
+                SyncLock Me._SyncRoot
+                    If Me._LockedThreads.TryGetValue(__currentThreadId, __weight) = True AndAlso __weight > 0 Then
+                        Me._LockedThreads.Item(__currentThreadId) = __weight - 1
+                    Else
+                        Me._LockedThreads.Remove(__currentThreadId)
+                        Me._WriteThreadId = NoThreadId
+                    End If
+                End SyncLock
                 Me.PulseWaitingThreads()
             Else
                 Throw New Threading.SynchronizationLockException("Unbalanced acquire/release write lock detected.")

@@ -134,7 +134,7 @@ Public Class WeakEventHandler(Of E As EventArgs)
 		SyncLock Me
 			If _OpenHandler Is Nothing Then Exit Sub
 
-			For Each entry As IWeakEventInterface(Of E) In _OpenHandler
+			For Each entry As IWeakEventInterface(Of E) In _OpenHandler.ToArray()
 				Dim weakMethod As [Delegate] = entry.Handler
 				DirectCast(weakMethod, EventHandler(Of E)).Invoke(sender, args)
 			Next
@@ -144,7 +144,7 @@ Public Class WeakEventHandler(Of E As EventArgs)
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
 			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakEventInterface(Of E) In _OpenHandler
+				For Each entry As IWeakEventInterface(Of E) In _OpenHandler.ToArray()
 					entry.Dispose()
 				Next
 				' After this, all add, remove and raise calls are no-ops.

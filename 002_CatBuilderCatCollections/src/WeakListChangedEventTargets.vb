@@ -137,7 +137,7 @@ Public Class WeakListChangedEventHandler
 		SyncLock Me
 			If _OpenHandler Is Nothing Then Exit Sub
 
-			For Each entry As IWeakListChangedEventInterface In _OpenHandler
+			For Each entry As IWeakListChangedEventInterface In _OpenHandler.ToArray()
 				Dim weakMethod As [Delegate] = entry.Handler
 				DirectCast(weakMethod, ListChangedEventHandler).Invoke(sender, args)
 			Next
@@ -147,7 +147,7 @@ Public Class WeakListChangedEventHandler
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
 			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakListChangedEventInterface In _OpenHandler
+				For Each entry As IWeakListChangedEventInterface In _OpenHandler.ToArray()
 					entry.Dispose()
 				Next
 

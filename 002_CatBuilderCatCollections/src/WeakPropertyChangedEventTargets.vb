@@ -151,7 +151,7 @@ Public Class WeakPropertyChangedEventHandler
 		SyncLock Me
 			If _OpenHandler Is Nothing Then Exit Sub
 
-			For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler
+			For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler.ToArray()
 				Dim weakMethod As [Delegate] = entry.Handler
 				DirectCast(weakMethod, PropertyChangedEventHandler).Invoke(sender, args)
 			Next
@@ -161,7 +161,7 @@ Public Class WeakPropertyChangedEventHandler
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
 			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler
+				For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler.ToArray()
 					entry.Dispose()
 				Next
 
