@@ -1,4 +1,5 @@
 Imports System.Collections.Specialized
+Imports System.ComponentModel
 
 Partial Public Class ObservingCollection(Of T)
 	
@@ -79,5 +80,32 @@ Partial Public Class ObservingCollection(Of T)
 			_Collection.Remove(DirectCast(item, T))
 		End If
 	End Sub
+	
+	''' <summary>
+	''' Subscribes HandlePropertyChangedEvents to the items as they come and go. A Reset carries no
+	''' old items, so every wired item is let go and the current items are wired again.
+	''' </summary>
+	Private Sub WireItems(e As NotifyCollectionChangedEventArgs)
+		Dim isReset As Boolean = (e.Action = NotifyCollectionChangedAction.Reset)
+		Dim oldItems As IList = If(isReset, _WiredItems.ToArray(), e.OldItems)
+		Dim newItems As IList = If(isReset, _Collection.ToArray(), e.NewItems)
+		
+		If oldItems IsNot Nothing Then
+			For Each item As Object In oldItems
+				If TypeOf (item) Is INotifyPropertyChanged AndAlso _WiredItems.Remove(DirectCast(item, T)) Then
+					RemoveHandler DirectCast(item, INotifyPropertyChanged).PropertyChanged, AddressOf HandlePropertyChangedEvents
+				End If
+			Next
+		End If
+		If newItems IsNot Nothing Then
+			For Each item As Object In newItems
+				If TypeOf (item) Is INotifyPropertyChanged Then
+					_WiredItems.Add(DirectCast(item, T))
+					AddHandler DirectCast(item, INotifyPropertyChanged).PropertyChanged, AddressOf HandlePropertyChangedEvents
+				End If
+			Next
+		End If
+	End Sub
+	Private _WiredItems As New List(Of T)
 	
 End Class

@@ -159,17 +159,17 @@ Partial Public Class ObservingCollection(Of T)
 	
 	Private Shared Function GetCachedInsertRange(index As Integer, items As IList(Of T)) As CachedModification
 		Return New CachedModification(ModificationType.Modify, _
-			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, CObj(items), index))
+			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, DirectCast(items, IList), index))
 	End Function
 	
 	Private Shared Function GetCachedAddRange(items As IList(Of T)) As CachedModification
 		Return New CachedModification(ModificationType.Modify, _
-			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, CObj(items)))
+			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, DirectCast(items, IList)))
 	End Function
 	
 	Private Shared Function GetCachedRemoveRange(items As IList(Of T)) As CachedModification
 		Return New CachedModification(ModificationType.Modify, _
-			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, CObj(items)))
+			New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, DirectCast(items, IList)))
 	End Function
 	
 	Public Event ListChanged As System.ComponentModel.ListChangedEventHandler Implements System.ComponentModel.IBindingList.ListChanged
@@ -248,7 +248,11 @@ Partial Public Class ObservingCollection(Of T)
 			Return _Collection.Item(index)
 		End Get
 		Set(Value As T)
-			_Collection.Item(index) = Value
+			If PreventChanges Then
+				_Cache.Push(GetCachedReplace(Value, Item(index)))
+			Else
+				_Collection.Item(index) = Value
+			End If
 		End Set
 	End Property
 	
@@ -326,12 +330,12 @@ Partial Public Class ObservingCollection(Of T)
 	Private _RaiseItemChangedNotifications As Integer
 		
 	''' <summary>
-	''' Also reads True while PreventEvents is held, so a bulk update defers changes as well as
-	''' notices. Dropping the last count replays the cache.
+	''' Counted like PreventEvents; a bulk update holds back notices only, so its changes apply at
+	''' once. Dropping the last count replays the cache.
 	''' </summary>
 	Public Property PreventChanges As Boolean
 		Get
-			Return (_PreventChanges <> 0 OrElse PreventEvents)
+			Return (_PreventChanges <> 0)
 		End Get
 		Set(value As Boolean)
 			If value Then
@@ -397,13 +401,9 @@ Partial Public Class ObservingCollection(Of T)
 		If TypeOf (array) Is T() Then
 			_Collection.CopyTo(DirectCast(array, T()), index)
 		ElseIf index >= 0 Then
-			For i As Integer = 0 To array.Length - 1
-				If index >= _Collection.Count Then
-					Exit Sub
-				End If
-				
-				array.SetValue(_Collection(index), i)
-				index += 1
+			' index is where the copy starts in the array.
+			For i As Integer = 0 To _Collection.Count - 1
+				array.SetValue(_Collection(i), index + i)
 			Next
 		End If
 	End Sub
@@ -660,21 +660,21 @@ Partial Public Class ObservingCollection(Of T)
 	Private _ChangeOccurred As Boolean
 	
 	Private Sub ProcessCache()
-		If PreventEvents AndAlso PreventChanges Then
+		If Not PreventEvents AndAlso Not PreventChanges Then
 			ProcessChangesAndEvents()
-		ElseIf PreventEvents Then
+		ElseIf Not PreventEvents Then
 			ProcessEvents()
-		ElseIf PreventChanges Then
+		ElseIf Not PreventChanges Then
 			ProcessModifications()
 		End If
 	End Sub
 		
 	''' <summary>
-	''' Replays the cache. Pop yields entries newest first.
+	''' Replays the cache, oldest entry first.
 	''' </summary>
 	Private Sub ProcessChangesAndEvents()
-		' swap the cache
-		Dim cache As Stack(Of CachedModification) = _Cache
+		' swap the cache; a Stack built from a Stack pops the oldest entry first
+		Dim cache As New Stack(Of CachedModification)(_Cache)
 		' Swapped first so that anything cached during the replay lands in a fresh stack instead
 		' of the one being drained.
 		_Cache = New Stack(Of CachedModification)
@@ -727,10 +727,36 @@ Partial Public Class ObservingCollection(Of T)
 		Return False
 	End Function
 	
+	''' <summary>
+	''' Raises the held-back notices while changes are still held; the changes stay cached.
+	''' </summary>
 	Private Sub ProcessEvents()
+		ProcessCachedOnly(ModificationType.Event)
 	End Sub
 	
+	''' <summary>
+	''' Applies the held-back changes while notices are still held; the notices stay cached, and
+	''' those of the applied changes join them in order.
+	''' </summary>
 	Private Sub ProcessModifications()
+		ProcessCachedOnly(ModificationType.Modify)
+	End Sub
+	
+	Private Sub ProcessCachedOnly(type As ModificationType)
+		Dim cache As New Stack(Of CachedModification)(_Cache)
+		_Cache = New Stack(Of CachedModification)
+		
+		Do While cache.Count > 0
+			Dim item As CachedModification = cache.Pop
+			
+			If item.Type <> type Then
+				_Cache.Push(item)
+			ElseIf type = ModificationType.Event Then
+				ProcessEvent(item.Event)
+			Else
+				ProcessModify(item.Event)
+			End If
+		Loop
 	End Sub
 	
 	Private Sub ProcessEvent(e As NotifyCollectionChangedEventArgs)
@@ -741,7 +767,7 @@ Partial Public Class ObservingCollection(Of T)
 	Private _Cache As Stack(Of CachedModification) = New Stack(Of CachedModification)
 	
 	Private Sub Wire()
-		AddHandler DirectCast(_Collection, INotifyPropertyChanged).PropertyChanged, AddressOf HandlePropertyChangedEvents
+		WireItems(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
 		AddHandler DirectCast(_Collection, INotifyCollectionChanged).CollectionChanged, AddressOf HandleCollectionChangedEvents
 	End Sub
 	
@@ -856,6 +882,7 @@ Partial Public Class ObservingCollection(Of T)
 	End Sub
 	
 	Private Sub HandleCollectionChangedEvents(sender As Object, e As NotifyCollectionChangedEventArgs)
+		WireItems(e)
 		' Set even when forwarding is off, so EndUpdate knows to send a Reset.
 		_ChangeOccurred = True
 		
