@@ -479,7 +479,7 @@ Public Class SortingList(Of T)
     ''' With no sort level and an item that is not IComparable, Compare ties every pair, so only
     ''' Equals tells identical items apart.
     ''' </summary>
-    Private Function IsIdentical(ByVal item As T, ByVal other As T) As Boolean
+    Friend Function IsIdentical(ByVal item As T, ByVal other As T) As Boolean
         If (_CombinedSortDescriptions Is Nothing OrElse _CombinedSortDescriptions.Count = 0) AndAlso Not TypeOf item Is IComparable Then
             Return Object.Equals(item, other)
         End If

@@ -39,7 +39,11 @@ Public Class ThreadSafeView(Of T)
     Me.WireInternalList()
   End Sub
 
+  ''' <summary>
+  ''' A view over another view shares that view's lock.
+  ''' </summary>
   Private Shared Function GetReadWriteLocker(ByVal _isThreadSafe As Boolean, ByVal _internalList As Object) As ReadWriteLocker
+    If TypeOf _internalList Is NonThreadSafeView Then Return DirectCast(_internalList, NonThreadSafeView).Lock
     Return New ReadWriteLocker(_isThreadSafe)
   End Function
 
@@ -84,7 +88,7 @@ Public Class ThreadSafeView(Of T)
            ByVal __keepSortedAndFiltered As Boolean, _
            ByVal __threadSafeLock As ReadWriteLocker, _
            ByVal __isThreadSafe As Boolean)
-    MyBase.New(GetReadWriteLocker(__isThreadSafe, __internalItems))
+    MyBase.New(If(__threadSafeLock, GetReadWriteLocker(__isThreadSafe, __internalItems)))
 
     _ExternalList = New SortingList(Of T)(__internalItems, __keepSortedAndFiltered, Nothing)
     _InternalList = __internalItems
@@ -264,6 +268,8 @@ Public Class ThreadSafeView(Of T)
     End Get
     Set(ByVal value As Boolean)
       _BufferChanges = value
+      ' Turning buffering off pushes the changes buffered in the view to the source.
+      If Not value Then Me.SynchronizeInternalListWithExternalList()
     End Set
   End Property
 
@@ -366,7 +372,7 @@ Public Class ThreadSafeView(Of T)
     End Get
   End Property
 
-  Default Protected Overrides Property InternalItem(ByVal index As Integer) As T
+  Protected Overrides Property InternalItem(ByVal index As Integer) As T
     Get
       Return _ExternalList(index)
     End Get
@@ -403,7 +409,7 @@ Public Class ThreadSafeView(Of T)
   End Function
 
   Protected Overrides Function InternalContainsIdentical(ByVal item As T) As Boolean
-    Return _ExternalList.Contains(item)
+    Return _ExternalList.ContainsIdentical(item)
   End Function
 
   Protected Overrides Function InternalGetIdentical(ByVal item As T) As T
@@ -426,17 +432,12 @@ Public Class ThreadSafeView(Of T)
     If Me.IsReading Then
       _ItemsInsertedCache.Add(New InsertItemParameters(item, index))
     Else
-      Me.BeginExternalChange()
-      Try
-        ' An index beyond the end appends instead of failing.
-        If index <= _ExternalList.Count Then
-          retval = _ExternalList.Insert(index, item)
-        Else
-          retval = _ExternalList.Add(item)
-        End If
-      Finally
-        Me.EndExternalChange()
-      End Try
+      ' An index beyond the end appends instead of failing.
+      If index <= _ExternalList.Count Then
+        retval = _ExternalList.Insert(index, item)
+      Else
+        retval = _ExternalList.Add(item)
+      End If
     End If
 
     Return retval
@@ -447,14 +448,10 @@ Public Class ThreadSafeView(Of T)
     Dim retval As Integer = -1
 
     If Me.IsReading Then
-      _ItemsInsertedCache.Add(New InsertItemParameters(item, Me.InternalCount - 1))
+      ' -1 marks the item for an append when it is replayed.
+      _ItemsInsertedCache.Add(New InsertItemParameters(item, -1))
     Else
-      Me.BeginExternalChange()
-      Try
-        retval = _ExternalList.Add(item)
-      Finally
-        Me.EndExternalChange()
-      End Try
+      retval = _ExternalList.Add(item)
     End If
 
     Return retval
@@ -466,14 +463,9 @@ Public Class ThreadSafeView(Of T)
     ' Nothing happens, and -1 is returned, unless the external list is a SortingList.
     If TypeOf _ExternalList Is SortingList(Of T) Then
       If Me.IsReading Then
-        _ItemsInsertedCache.Add(New InsertItemParameters(item, Me.InternalCount - 1))
+        _ItemsInsertedCache.Add(New InsertItemParameters(item, -1))
       Else
-        Me.BeginExternalChange()
-        Try
-          retval = DirectCast(_ExternalList, SortingList(Of T)).AddSorted(item)
-        Finally
-          Me.EndExternalChange()
-        End Try
+        retval = DirectCast(_ExternalList, SortingList(Of T)).AddSorted(item)
       End If
     End If
 
@@ -483,7 +475,7 @@ Public Class ThreadSafeView(Of T)
 
 
   Protected Overrides Function InternalSwap(ByVal srcIndex As Integer, ByVal destIndex As Integer) As Boolean
-    Return False
+    Return _ExternalList.Swap(srcIndex, destIndex)
   End Function
 
   ''' <summary>
@@ -498,15 +490,10 @@ Public Class ThreadSafeView(Of T)
       _ItemsRemovedCache.Add(retval)
       _ItemsInsertedCache.Add(New InsertItemParameters(destItem, srcIndex))
     Else
-      Me.BeginExternalChange()
-      Try
-        dstIndex = _ExternalList.IndexOf(retval)
-        If dstIndex <> -1 Then
-          _ExternalList(dstIndex) = destItem
-        End If
-      Finally
-        Me.EndExternalChange()
-      End Try
+      dstIndex = _ExternalList.IndexOf(retval)
+      If dstIndex <> -1 Then
+        _ExternalList(dstIndex) = destItem
+      End If
     End If
     Return retval
   End Function
@@ -526,42 +513,33 @@ Public Class ThreadSafeView(Of T)
     If Me.IsReading = False Then
       Return _ExternalList.Move(srcIndex, destIndex)
     Else
-      ' While reading, a move is queued as both items removed and both reinserted at each
-      ' other's index. True is returned without the move having happened.
+      ' While reading, a move is queued as the item removed and reinserted at destIndex, the
+      ' position after removal. True is returned without the move having happened.
       _ItemsRemovedCache.Add(Me(srcIndex))
-      _ItemsRemovedCache.Add(Me(destIndex))
       _ItemsInsertedCache.Add(New InsertItemParameters(Me(srcIndex), destIndex))
-      _ItemsInsertedCache.Add(New InsertItemParameters(Me(destIndex), srcIndex))
 
       Return True
     End If
   End Function
 
   ''' <summary>
-  ''' While reading, no update is queued and False is returned.
+  ''' While reading, the update is queued as the item removed and reinserted at its index, where
+  ''' the list's sort and filter place it again, and True is returned.
   ''' </summary>
   Protected Overrides Function InternalUpdateItem(ByVal item As T) As Boolean
     If Me.IsReading = False Then
-      Me.BeginExternalChange()
-      Try
-        Return _ExternalList.UpdateItem(item)
-      Finally
-        Me.EndExternalChange()
-      End Try
+      Return _ExternalList.UpdateItem(item)
     End If
-    Return False
+    _ItemsRemovedCache.Add(item)
+    _ItemsInsertedCache.Add(New InsertItemParameters(item, Me.InternalIndexOf(item)))
+    Return True
   End Function
 
   Protected Overrides Function InternalUpdateItem(ByVal index As Integer) As Boolean
     If Me.IsReading = False Then
-      Me.BeginExternalChange()
-      Try
-        Return _ExternalList.UpdateItem(index)
-      Finally
-        Me.EndExternalChange()
-      End Try
+      Return _ExternalList.UpdateItem(index)
     End If
-    Return False
+    Return Me.InternalUpdateItem(Me(index))
   End Function
 
   Protected Overrides Function InternalRemoveAt(ByVal index As Integer) As Boolean
@@ -571,26 +549,14 @@ Public Class ThreadSafeView(Of T)
     If Me.IsReading Then
       _ItemsRemovedCache.Add(item)
     Else
-      Me.BeginExternalChange()
-      Try
-        _ExternalList.Remove(item)
-      Finally
-        Me.EndExternalChange()
-      End Try
+      _ExternalList.Remove(item)
     End If
 
     Return True
   End Function
 
   Protected Overrides Function InternalRemove(ByVal item As T) As Boolean
-    Dim retval As Boolean = _ExternalList.Remove(item)
-    Me.BeginExternalChange()
-    Try
-      _ExternalList.Remove(item)
-    Finally
-      Me.EndExternalChange()
-    End Try
-    Return retval
+    Return _ExternalList.Remove(item)
   End Function
 
   ''' <summary>
@@ -614,121 +580,88 @@ Public Class ThreadSafeView(Of T)
             _ItemsInsertedCache.Clear()
             _ItemsRemovedCache.Clear()
         Else
-            Me.BeginExternalChange()
-            Try
-                _ExternalList.Clear()
-            Finally
-                Me.EndExternalChange()
-            End Try
+            _ExternalList.Clear()
         End If
         Return True
     End Function
 
 
     Protected Overrides Sub InternalInsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T))
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                For Each _Item As T In items
-                    _ItemsInsertedCache.Add(New InsertItemParameters(_Item, index))
-                Next
-            Else
-                _ExternalList.InsertRange(index, items)
-            End If
-        Finally
-            Me.EndExternalChange()
-        End Try
+        If Me.IsReading Then
+            For Each _Item As T In items
+                _ItemsInsertedCache.Add(New InsertItemParameters(_Item, index))
+                index += 1
+            Next
+        Else
+            _ExternalList.InsertRange(index, items)
+        End If
     End Sub
 
     Protected Overrides Sub InternalInsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable)
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                ' In the untyped overloads, items that are not of type T are skipped when
-                ' queuing.
-                For Each _Item As Object In items
-                    If TypeOf _Item Is T Then
-                        _ItemsInsertedCache.Add(New InsertItemParameters(DirectCast(_Item, T), index))
-                    End If
-                Next
-            Else
-                _ExternalList.InsertRange(index, items)
-            End If
-        Finally
-            Me.EndExternalChange()
-        End Try
+        If Me.IsReading Then
+            ' In the untyped overloads, items that are not of type T are skipped when
+            ' queuing.
+            For Each _Item As Object In items
+                If TypeOf _Item Is T Then
+                    _ItemsInsertedCache.Add(New InsertItemParameters(DirectCast(_Item, T), index))
+                    index += 1
+                End If
+            Next
+        Else
+            _ExternalList.InsertRange(index, items)
+        End If
     End Sub
 
     Protected Overrides Sub InternalAddRange(ByVal items As System.Collections.Generic.IEnumerable(Of T))
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                For Each _Item As T In items
-                    ' -1 marks the item for an append when it is replayed.
-                    _ItemsInsertedCache.Add(New InsertItemParameters(_Item, -1))
-                Next
-            Else
-                _ExternalList.AddRange(items)
-            End If
-        Finally
-            Me.EndExternalChange()
-        End Try
+        If Me.IsReading Then
+            For Each _Item As T In items
+                ' -1 marks the item for an append when it is replayed.
+                _ItemsInsertedCache.Add(New InsertItemParameters(_Item, -1))
+            Next
+        Else
+            _ExternalList.AddRange(items)
+        End If
     End Sub
 
     Protected Overrides Sub InternalAddRange(ByVal items As System.Collections.IEnumerable)
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                For Each _Item As Object In items
-                    If TypeOf _Item Is T Then
-                        _ItemsInsertedCache.Add(New InsertItemParameters(DirectCast(_Item, T), -1))
-                    End If
-                Next
-            Else
-                _ExternalList.AddRange(items)
-            End If
-        Finally
-            Me.EndExternalChange()
-        End Try
+        If Me.IsReading Then
+            For Each _Item As Object In items
+                If TypeOf _Item Is T Then
+                    _ItemsInsertedCache.Add(New InsertItemParameters(DirectCast(_Item, T), -1))
+                End If
+            Next
+        Else
+            _ExternalList.AddRange(items)
+        End If
     End Sub
 
     Protected Overrides Sub InternalRemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T))
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                Dim _Count As Integer = Me.InternalCount
-                For Each _Item As T In items
-                    _ItemsRemovedCache.Add(_Item)
-                    _Count += 1
-                Next
-            Else
+        If Me.IsReading Then
+            Dim _Count As Integer = Me.InternalCount
+            For Each _Item As T In items
+                _ItemsRemovedCache.Add(_Item)
+                _Count += 1
+            Next
+        Else
 
-                _ExternalList.RemoveRange(items)
+            _ExternalList.RemoveRange(items)
 
-            End If
+        End If
 
-        Finally
-            Me.EndExternalChange()
-        End Try
     End Sub
 
     Protected Overrides Sub InternalRemoveRange(ByVal items As System.Collections.IEnumerable)
-        Me.BeginExternalChange()
-        Try
-            If Me.IsReading Then
-                Dim _Count As Integer = Me.InternalCount
-                For Each _Item As Object In items
-                    If TypeOf _Item Is T Then
-                        _ItemsRemovedCache.Add(DirectCast(_Item, T))
-                        _Count += 1
-                    End If
-                Next
-            Else
-                _ExternalList.RemoveRange(items)
-            End If
-        Finally
-            Me.EndExternalChange()
-        End Try
+        If Me.IsReading Then
+            Dim _Count As Integer = Me.InternalCount
+            For Each _Item As Object In items
+                If TypeOf _Item Is T Then
+                    _ItemsRemovedCache.Add(DirectCast(_Item, T))
+                    _Count += 1
+                End If
+            Next
+        Else
+            _ExternalList.RemoveRange(items)
+        End If
     End Sub
 
 #End Region
@@ -840,9 +773,14 @@ Public Class ThreadSafeView(Of T)
                              AndAlso DirectCast(Me.InternalList, SortingList(Of T)).IsSorted
     Dim _Items As New List(Of T)(_ExternalList.Count)
 
-    For Each _Item As T In _ExternalList
-      ' Only items the internal list's own filter would keep are carried over.
-      If TypeOf _InternalList Is ISortingList(Of T) AndAlso Not DirectCast(_InternalList, ISortingList(Of T)).IsItemFiltered(_Item) Then
+    Dim _Source As IEnumerable(Of T) = _ExternalList
+    ' Items the view's filter holds back still belong to the source.
+    If TypeOf _ExternalList Is SortingList(Of T) Then _Source = _Source.Concat(DirectCast(_ExternalList, SortingList(Of T)).FilteredItems)
+
+    For Each _Item As T In _Source
+      ' Only items the internal list's own filter would keep are carried over; a source that
+      ' does not filter keeps them all.
+      If Not TypeOf _InternalList Is ISortingList(Of T) OrElse Not DirectCast(_InternalList, ISortingList(Of T)).IsItemFiltered(_Item) Then
         _Items.Add(_Item)
       End If
     Next
@@ -901,6 +839,8 @@ Public Class ThreadSafeView(Of T)
   End Sub
 
   Public Overridable Function CompareEqual(ByVal comp As IComparer(Of T), ByVal lhs As T, ByVal rhs As T) As Boolean
+    ' A SortingList without sort levels ties every pair, so it judges by its identical rule.
+    If TypeOf comp Is SortingList(Of T) Then Return DirectCast(comp, SortingList(Of T)).IsIdentical(lhs, rhs)
     Return comp.Compare(lhs, rhs) = 0
   End Function
 
@@ -1031,8 +971,10 @@ Public Class ThreadSafeView(Of T)
   Public Overrides Sub EndUpdate()
     Me.LockForWriting()
     Try
-      _ExternalList.EndUpdate()
+      ' The guard is lowered first, so the Reset that ends the external update reaches the
+      ' source.
       Me.EndExternalChange()
+      _ExternalList.EndUpdate()
     Finally
       Me.UnlockForWriting()
     End Try
@@ -1378,7 +1320,7 @@ Public Class ThreadSafeView(Of T)
       If Me.BeginInternalChange Then
         Try
           If TypeOf _InternalList Is SortingList(Of T) Then
-            DirectCast(_InternalList, SortingList(Of T)).EndSync()
+            DirectCast(_InternalList, SortingList(Of T)).BeginSync()
           End If
           ' The index is checked against the external list before reading from it. An
           ' out-of-range index skips mirroring instead of throwing.
@@ -1408,7 +1350,7 @@ Public Class ThreadSafeView(Of T)
       If Me.BeginInternalChange Then
         Try
           If TypeOf _InternalList Is SortingList(Of T) Then
-            DirectCast(_InternalList, SortingList(Of T)).EndSync()
+            DirectCast(_InternalList, SortingList(Of T)).BeginSync()
           End If
           If e.ListChangedType = ListChangedType.ItemAdded Then
             If e.NewIndex >= 0 AndAlso e.NewIndex < _ExternalList.Count Then
@@ -1422,7 +1364,7 @@ Public Class ThreadSafeView(Of T)
                 _InternalList.Add(_ExternalList(e.NewIndex))
               End If
             End If
-          ElseIf (_BeforeDeletedCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
+          ElseIf (_BeforeDeleteCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
                  OrElse e.ListChangedType = ListChangedType.Reset Then
             'Resynchronize
             Me.SynchronizeInternalListWithExternalList()

@@ -738,12 +738,9 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Try
         End Get
     End Property
-    ''' <summary>
-    ''' Always False, whatever change notifications T itself raises.
-    ''' </summary>
     Public ReadOnly Property RaisesItemChangedEvents() As Boolean Implements System.ComponentModel.IRaiseItemChangedEvents.RaisesItemChangedEvents
         Get
-            Return False
+            Return InternalRaisesItemChangedEvents
         End Get
     End Property
     Public Property AllowAdd() As Boolean Implements ISortingList(Of T).AllowAdd
@@ -1088,11 +1085,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     End Sub
     Public Overloads Function Add(ByVal item As Object) As Integer Implements System.Collections.IList.Add
         If TypeOf item Is T Then
-            Add(DirectCast(item, T))
+            Return Add(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", item.GetType.Name, " to ", GetType(T).Name, " for the Add Method of ThreadSafeView."))
         Else
-            Add(DirectCast(Nothing, T))
+            Return Add(DirectCast(Nothing, T))
         End If
     End Function
 
@@ -1106,11 +1103,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     End Function
     Public Overloads Function AddSorted(ByVal item As Object) As Integer Implements ISortingList(Of T).AddSorted
         If TypeOf item Is T Then
-            AddSorted(DirectCast(item, T))
+            Return AddSorted(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", item.GetType.Name, " to ", GetType(T).Name, " for the AddSorted Method of ThreadSafeView."))
         Else
-            Add(DirectCast(Nothing, T))
+            Return AddSorted(DirectCast(Nothing, T))
         End If
     End Function
 
@@ -1132,11 +1129,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     End Function
     Public Overloads Function Swap(ByVal srcIndex As Integer, ByVal destItem As Object) As T
         If TypeOf destItem Is T Then
-            Swap(srcIndex, DirectCast(destItem, T))
+            Return Swap(srcIndex, DirectCast(destItem, T))
         ElseIf destItem IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", destItem.GetType.Name, " to ", GetType(T).Name, " for the Swap Method of ThreadSafeView."))
         Else
-            Swap(srcIndex, DirectCast(Nothing, T))
+            Return Swap(srcIndex, DirectCast(Nothing, T))
         End If
     End Function
     Public Overloads Function Swap(ByVal srcItem As T, ByVal destItem As T) As T Implements ISortingList(Of T).Swap
@@ -1149,11 +1146,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     End Function
     Public Overloads Function Swap(ByVal srcItem As Object, ByVal destItem As Object) As T
         If (TypeOf srcItem Is T AndAlso TypeOf destItem Is T) Then
-            Swap(DirectCast(srcItem, T), DirectCast(destItem, T))
+            Return Swap(DirectCast(srcItem, T), DirectCast(destItem, T))
         ElseIf destItem IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", destItem.GetType.Name, " to ", GetType(T).Name, " for the Swap Method of ThreadSafeView."))
         Else
-            Swap(DirectCast(srcItem, T), DirectCast(Nothing, T))
+            Return Swap(DirectCast(srcItem, T), DirectCast(Nothing, T))
         End If
     End Function
 
@@ -1227,11 +1224,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     End Function
     Public Overloads Function RemoveIdentical(ByVal item As Object) As Integer
         If TypeOf item Is T Then
-            RemoveIdentical(DirectCast(item, T))
+            Return RemoveIdentical(DirectCast(item, T))
         ElseIf item IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", item.GetType.Name, " to ", GetType(T).Name, " for the Add Method of ThreadSafeView."))
         Else
-            RemoveIdentical(DirectCast(Nothing, T))
+            Return RemoveIdentical(DirectCast(Nothing, T))
         End If
     End Function
     Public Function Clear() As Boolean Implements ISortingList(Of T).Clear
@@ -1323,7 +1320,14 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         ExternalCollection.CopyTo(array, arrayIndex)
     End Sub
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-
+        Try
+            LockForReading()
+            For i As Integer = 0 To InternalCount - 1
+                array.SetValue(InternalItem(i), index + i)
+            Next
+        Finally
+            UnlockForReading()
+        End Try
     End Sub
 
 #End Region
@@ -1489,10 +1493,10 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Get
         Set(ByVal Value As FilterDefinition(Of T))
             Try
-                LockForReading()
+                LockForWriting()
                 InternalFilterDefinition = Value
             Finally
-                UnlockForReading()
+                UnlockForWriting()
             End Try
         End Set
     End Property
@@ -1507,10 +1511,10 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Get
         Set(ByVal Value As System.Predicate(Of T))
             Try
-                LockForReading()
+                LockForWriting()
                 InternalFilterPredicate = Value
             Finally
-                UnlockForReading()
+                UnlockForWriting()
             End Try
         End Set
     End Property
@@ -1662,7 +1666,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     Public Sub CancelNew(ByVal itemIndex As Integer) Implements ISortingList(Of T).CancelNew
         Try
             LockForWriting()
-            InternalCancelNew()
+            InternalCancelNew(itemIndex)
         Finally
             UnlockForWriting()
         End Try
@@ -1787,9 +1791,9 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
     ''' </summary>
     Private Sub InternalOnListChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs)
         Try
-            ' An ItemDeleted with an old index of -1 is widened to a Reset, so binding clients
+            ' An ItemDeleted with a new index of -1 is widened to a Reset, so binding clients
             ' rebuild instead of acting on an unknown position.
-            If (e.ListChangedType = ListChangedType.ItemDeleted) AndAlso (e.OldIndex = -1) Then
+            If (e.ListChangedType = ListChangedType.ItemDeleted) AndAlso (e.NewIndex = -1) Then
                 RaiseEvent ListChanged(sender, New ListChangedEventArgs(ListChangedType.Reset, -1))
             Else
                 RaiseEvent ListChanged(sender, e)
