@@ -789,7 +789,9 @@ Public Class ReadWriteLocker
                         Me._LockedThreads.Item(__currentThreadId) = __weight - 1
                     Else
                         Me._LockedThreads.Remove(__currentThreadId)
-                        Me._WriteThreadId = NoThreadId
+                        ' A thread let in by the deadlock-avoiding choice may still hold a write
+                        ' lock; it stays the owner.
+                        Me._WriteThreadId = If(Me._LockedThreads.Count > 0, Me._LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
                 Me.PulseWaitingThreads()

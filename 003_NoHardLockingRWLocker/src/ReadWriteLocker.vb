@@ -1022,7 +1022,9 @@ Public Class ReadWriteLocker
                         _LockedThreads(currentThreadId) = registeredCount - 1
                     Else
                         _LockedThreads.Remove(currentThreadId)
-                        _WriteThreadId = NoThreadId
+                        ' A thread let in by the deadlock-avoiding choice may still hold a write
+                        ' lock; it stays the owner.
+                        _WriteThreadId = If(_LockedThreads.Count > 0, _LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
                 PulseWaitingThreads()
