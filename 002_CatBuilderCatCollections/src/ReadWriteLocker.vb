@@ -98,6 +98,9 @@ Public Class ReadWriteLocker
                     Else
                         Me._CacheIsThreadSafe = value
                     End If
+                Else
+                    ' Setting the current value again drops a parked one, so the last value wins.
+                    Me._CacheIsThreadSafe = Nothing
                 End If
             End SyncLock
         End Set
@@ -257,6 +260,11 @@ Public Class ReadWriteLocker
             Me.RemoveWriteLock()
         End If
         Threading.Interlocked.Decrement(Me._WriteLockCount)
+        ' Waiting threads are woken once the count has dropped, so a woken reader sees the
+        ' released write.
+        SyncLock Me._SyncWaiter
+            Me.PulseWaitingThreads()
+        End SyncLock
         Me.OnUnlockedForWriting()
         Me.OnInternalUnlocked()
     End Sub
@@ -782,8 +790,7 @@ Public Class ReadWriteLocker
             ' Throws SynchronizationLockException when no lock was granted.
             If Me._RunningThreadCount > 0 Then
                 Threading.Interlocked.Decrement(Me._RunningThreadCount)
-                ' Clears the owner before pulsing, so woken threads see the write as released. The
-                ' owner stays until the thread releases its last (outer) write lock.
+                ' The owner stays until the thread releases its last (outer) write lock.
                 SyncLock Me._SyncRoot
                     If Me._LockedThreads.TryGetValue(__currentThreadId, __weight) = True AndAlso __weight > 0 Then
                         Me._LockedThreads.Item(__currentThreadId) = __weight - 1
@@ -794,7 +801,6 @@ Public Class ReadWriteLocker
                         Me._WriteThreadId = If(Me._LockedThreads.Count > 0, Me._LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
-                Me.PulseWaitingThreads()
             Else
                 Throw New Threading.SynchronizationLockException("Unbalanced acquire/release write lock detected.")
             End If

@@ -182,6 +182,26 @@ Public Class SupportTests
         Assert.IsFalse(locker.IsThreadSafe)
     End Sub
 
+    <TestMethod>
+    Public Sub OlderLockerWakesReadersAfterTheWriteAndKeepsTheLastIsThreadSafe()
+        Dim locker As New ReadWriteLocker(True)
+        For attempt As Integer = 1 To 8
+            Dim reader As New Thread(Sub() locker.GetReadLock().Dispose())
+            Dim watch As Diagnostics.Stopwatch
+            Using locker.GetWriteLock()
+                reader.Start()
+                SpinWait.SpinUntil(Function() locker.WaitingOnReading > 0, 10000)
+                locker.IsThreadSafe = False
+                locker.IsThreadSafe = True
+                Thread.Sleep(300)
+                watch = Diagnostics.Stopwatch.StartNew()
+            End Using
+            reader.Join()
+            Assert.IsTrue(watch.ElapsedMilliseconds < 3000, "try " & attempt & ": " & watch.ElapsedMilliseconds & " ms")
+            Assert.IsTrue(locker.IsThreadSafe)
+        Next
+    End Sub
+
     Private Class Recorder
         Implements IDisposable
         Public Shared Order As New List(Of String)

@@ -142,7 +142,8 @@ Public Class ReadWriteLocker
                 ' The new value takes effect at once only while no thread waits for a read or
                 ' write lock, or while safety is off. Otherwise it is kept in
                 ' _CacheIsThreadSafe and OnInternalUnlocked applies it when both lock counts
-                ' reach 0.
+                ' reach 0. Setting the current value again drops a parked one, so the last
+                ' value set wins.
                 If (Not (value = _IsThreadSafe)) Then
                     If (NoLocksHeld()) Then
                         _IsThreadSafe = value
@@ -150,6 +151,8 @@ Public Class ReadWriteLocker
                     Else
                         _CacheIsThreadSafe = value
                     End If
+                Else
+                    _CacheIsThreadSafe = Nothing
                 End If
             End SyncLock
         End Set
@@ -384,6 +387,11 @@ Public Class ReadWriteLocker
         End If
 
         Interlocked.Decrement(_WriteLockCount)
+        ' Waiting threads are woken once the count has dropped, so a woken reader sees the
+        ' released write.
+        SyncLock _SyncWaiter
+            PulseWaitingThreads()
+        End SyncLock
 
         OnUnlockedForWriting()
         OnInternalUnlocked()
@@ -1027,7 +1035,6 @@ Public Class ReadWriteLocker
                         _WriteThreadId = If(_LockedThreads.Count > 0, _LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
-                PulseWaitingThreads()
             Else
                 Throw New SynchronizationLockException("Unbalanced acquire/release write lock detected.")
             End If

@@ -137,6 +137,26 @@ Public Class ReadWriteLockerTests
     End Sub
 
     <TestMethod>
+    Public Sub WokenReaderSeesTheReleasedWriteAndTheLastIsThreadSafeWins()
+        Dim locker As New ReadWriteLocker(True)
+        For attempt As Integer = 1 To 8
+            Dim reader As Thread
+            Dim watch As Stopwatch
+            Using locker.GetWriteLock()
+                reader = Start(Sub() locker.GetReadLock().Dispose())
+                SpinWait.SpinUntil(Function() locker.WaitingOnReading > 0, 10000)
+                locker.IsThreadSafe = False
+                locker.IsThreadSafe = True
+                Thread.Sleep(300)
+                watch = Stopwatch.StartNew()
+            End Using
+            reader.Join()
+            Assert.IsTrue(watch.ElapsedMilliseconds < 3000, "try " & attempt & ": " & watch.ElapsedMilliseconds & " ms")
+            Assert.IsTrue(locker.IsThreadSafe)
+        Next
+    End Sub
+
+    <TestMethod>
     Public Sub ThreadsWaitingOnEachOthersLockBothFinish()
         Dim first As New ReadWriteLocker(True)
         Dim second As New ReadWriteLocker(True)
