@@ -55,6 +55,8 @@ Public Class FilterCriterion
         End Get
         Set(ByVal value As PropertyInfo)
             _FilterInfo = value
+            ' The old property's redirect goes; the new property sets its own, if it has one.
+            _FilterRedirect = Nothing
             If value IsNot Nothing Then
                 Dim attributes() As Object = value.GetCustomAttributes(GetType(SortRedirectAttribute), False)
                 For Each attribute In attributes
@@ -63,8 +65,6 @@ Public Class FilterCriterion
                         Exit For
                     End If
                 Next
-            Else
-                _FilterRedirect = Nothing
             End If
 
             ' Each setter clears the cached Regex so it is rebuilt from the current type and

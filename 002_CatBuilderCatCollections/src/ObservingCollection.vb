@@ -638,22 +638,22 @@ Partial Public Class ObservingCollection(Of T)
 	''' <summary>
 	''' Pairs with EndUpdate. _Updating stops HandleCollectionChangedEvents from forwarding
 	''' individual changes. _ChangeOccurred records whether any change happened, so that one Reset
-	''' can be sent at the end.
+	''' can be sent at the end of the outermost update.
 	''' </summary>
 	Public Sub BeginUpdate()
 		PreventEvents = True
-		_ChangeOccurred = False
+		If _Updating = 0 Then _ChangeOccurred = False
 		_Updating += 1
 	End Sub
 	Private _Updating As Integer
 	
 	Public Sub EndUpdate()
-		' PreventEvents is released before Reset so that, with no outer update open, the Reset is
-		' raised. Inside an outer update it is cached as an Event entry instead.
+		' PreventEvents is released before Reset so that the Reset is raised. Only the outermost
+		' EndUpdate sends it.
 		PreventEvents = False
 		_Updating -= 1
 		
-		If _ChangeOccurred Then
+		If _Updating = 0 AndAlso _ChangeOccurred Then
 			Reset()
 		End If
 	End Sub

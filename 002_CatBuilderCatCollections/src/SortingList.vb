@@ -794,7 +794,13 @@ Public Class SortingList(Of T)
     End Function
 
     Public Function RemoveAt(ByVal index As Integer) As Boolean Implements ISortingList(Of T).RemoveAt
-        If Not AllowRemove OrElse _List Is Nothing Then Return False
+        ' AllowRemove limits the callers only; the list's own filtering removes through
+        ' RemoveAtInternal.
+        Return AllowRemove AndAlso RemoveAtInternal(index)
+    End Function
+
+    Private Function RemoveAtInternal(ByVal index As Integer) As Boolean
+        If _List Is Nothing Then Return False
 
         If index >= 0 AndAlso index < _List.Count Then
             ' The item is unwired before removal so it stops reporting into this list once it is
@@ -860,7 +866,7 @@ Public Class SortingList(Of T)
             ' A changed item that now fails the filter is parked in FilteredItems and removed from
             ' the list.
             _FilteredItems.Add(item)
-            Remove(item)
+            RemoveAtInternal(_List.IndexOf(item))
             _ChangeOccured = True
             Return True
         ElseIf _KeepSorted Then
@@ -894,7 +900,7 @@ Public Class SortingList(Of T)
         Dim item As T = _List(index)
         If KeepFiltered AndAlso IsItemFiltered(item) Then
             _FilteredItems.Add(item)
-            RemoveAt(index)
+            RemoveAtInternal(index)
 
             Return True
         ElseIf _KeepSorted Then
@@ -1758,10 +1764,6 @@ Public Class SortingList(Of T)
                 End If
             Next
         End If
-        SyncLock (UniqueSortSortDescriptions)
-            UniqueSortSortDescriptions.Add(SortDescriptions)
-        End SyncLock
-
         If _MasterSortDescriptions IsNot Nothing Then
 
             For Each sort As ListSortDescription In _MasterSortDescriptions
@@ -1785,10 +1787,6 @@ Public Class SortingList(Of T)
             Next
         End If
 
-        SyncLock (UniqueSortSortDescriptions)
-            UniqueSortMasterSortDescriptions.Add(MasterSortDescription)
-        End SyncLock
-
         'Cast the list back to a collection and execute the sort
         If unique.Count > 0 Then
             Dim sorts(unique.Count - 1) As ListSortDescription
@@ -1798,12 +1796,16 @@ Public Class SortingList(Of T)
             Next
             Dim XX As New ListSortDescriptionCollection(sorts)
             SyncLock (UniqueSortSortDescriptions)
+                UniqueSortSortDescriptions.Add(SortDescriptions)
+                UniqueSortMasterSortDescriptions.Add(MasterSortDescription)
                 UniqueSortCombinedDescriptions.Add(XX)
             End SyncLock
             Return XX
         Else
             Dim XX As New ListSortDescriptionCollection()
             SyncLock (UniqueSortSortDescriptions)
+                UniqueSortSortDescriptions.Add(SortDescriptions)
+                UniqueSortMasterSortDescriptions.Add(MasterSortDescription)
                 UniqueSortCombinedDescriptions.Add(XX)
             End SyncLock
             Return XX
@@ -1880,7 +1882,7 @@ Public Class SortingList(Of T)
         Set(ByVal Value As Predicate(Of T))
             ' Assigning the current predicate again is ignored. Any other value, including
             ' Nothing, clears the definition and refilters.
-            If Not Object.Equals(Value, Me._FilterPredicate) Then ApplyFilter(Value)
+            If Not Object.Equals(Value, Me._FilterPredicate) OrElse _FilterDefinition IsNot Nothing Then ApplyFilter(Value)
         End Set
 
 
@@ -1945,7 +1947,7 @@ Public Class SortingList(Of T)
     ''' Filtering runs in two passes. First, stored items that fail the filter move into a fresh
     ''' FilteredItems. Then every previously filtered item is rechecked, and those that now pass go
     ''' back through Add, so they land at their sort position under KeepSorted. Removals go through
-    ''' RemoveAt and raise notifications unless an update is open, which is why ApplyFilter wraps
+    ''' RemoveAtInternal and raise notifications unless an update is open, which is why ApplyFilter wraps
     ''' this call in one.
     ''' </summary>
     Protected Sub ApplyFilterCore()
@@ -1972,7 +1974,7 @@ Public Class SortingList(Of T)
         While index < _List.Count
             If Me.IsItemFiltered(_List(index)) Then
                 _FilteredItems.Add(_List(index))
-                Me.RemoveAt(index)
+                Me.RemoveAtInternal(index)
             Else
                 ' The index only advances when nothing was removed, because after a removal the
                 ' next item has shifted into the current slot.

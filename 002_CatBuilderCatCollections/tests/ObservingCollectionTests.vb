@@ -80,6 +80,16 @@ Public Class ObservingCollectionTests
         list.RemoveRange({list(0)})
         Assert.AreEqual("c,d", Person.Names(list))
         CollectionAssert.AreEqual({"Reset", "Reset -1", "Reset", "Reset -1"}, _Notices)
+
+        ' Nested updates, empty or not, end in one Reset from the outermost update.
+        For Each inner As Person() In New Person()() {New Person() {}, New Person() {New Person("e"), New Person("f")}}
+            _Notices.Clear()
+            list.BeginUpdate()
+            list.Add(New Person("x"))
+            list.AddRange(inner)
+            list.EndUpdate()
+            CollectionAssert.AreEqual({"Reset", "Reset -1"}, _Notices)
+        Next
     End Sub
 
     <TestMethod>

@@ -94,6 +94,24 @@ Public Class SortingListTests
     End Sub
 
     <TestMethod>
+    Public Sub FilterWorksWithRemovalRefusedAndClearsByPredicate()
+        Dim list As SortingList(Of Person) = Sorted("a", "b", "c")
+        list.KeepFiltered = True
+        list.AllowRemove = False
+        list.FilterPredicate = Function(p As Person) p.Name.StartsWith("b")
+        Assert.AreEqual("a,c", Person.Names(list))
+        list(0).Name = "b2"
+        Assert.AreEqual("c", Person.Names(list))
+        Assert.IsFalse(list.RemoveAt(0))
+
+        list.FilterDefinition = New FilterDefinition(Of Person)(GetType(Person).GetProperty("Name"), FilterType.Equals, "c")
+        Assert.AreEqual("c", Person.Names(list))
+        list.FilterPredicate = Nothing
+        Assert.IsNull(list.FilterDefinition)
+        Assert.AreEqual("b,b2,c", Person.Names(list))
+    End Sub
+
+    <TestMethod>
     Public Sub AddNewIsCommittedOrCancelledWithItsEvents()
         Dim list As New SortingList(Of Person)()
         list.Add(New Person("old"))

@@ -64,7 +64,11 @@ Public Class SupportTests
     Public Sub SortRedirectMapsAPropertyToTheComparedOne()
         Assert.AreEqual("Id", SortRedirectAttribute.GetSortRedirect(GetType(Person), "Label"))
         Assert.IsNull(SortRedirectAttribute.GetSortRedirect(GetType(Person), "Name"))
-        Assert.IsTrue(Criterion(FilterType.Equals, 3, "Label").Matches(New Person("x", 3)), "a criterion reads the redirected property")
+        Dim moved As FilterCriterion = Criterion(FilterType.Equals, 3, "Label")
+        Assert.IsTrue(moved.Matches(New Person("x", 3)), "a criterion reads the redirected property")
+        moved.FilterInfo = GetType(Person).GetProperty("Name")
+        moved.FilterValue = "x"
+        Assert.IsTrue(moved.Matches(New Person("x", 3)), "a moved criterion drops the old redirect")
     End Sub
 
     <TestMethod>
