@@ -514,7 +514,12 @@ Public Class ThreadSafeView(Of T)
       Return _ExternalList.Move(srcIndex, destIndex)
     Else
       ' While reading, a move is queued as the item removed and reinserted at destIndex, the
-      ' position after removal. True is returned without the move having happened.
+      ' position after removal. It answers as the direct call would: False when the list
+      ' refuses the move or an index is out of range, else True before the move has happened.
+      If _ExternalList.KeepSorted OrElse Not _ExternalList.AllowEdit OrElse srcIndex = destIndex _
+         OrElse srcIndex < 0 OrElse destIndex < 0 OrElse srcIndex >= Me.InternalCount OrElse destIndex >= Me.InternalCount Then
+        Return False
+      End If
       _ItemsRemovedCache.Add(Me(srcIndex))
       _ItemsInsertedCache.Add(New InsertItemParameters(Me(srcIndex), destIndex))
 
@@ -765,12 +770,14 @@ Public Class ThreadSafeView(Of T)
 
   ''' <summary>
   ''' Rebuilds the internal list from the external view. The merge path is used only when both
-  ''' lists report being sorted.
+  ''' lists report being sorted and the external list has sort levels; without them it ties every
+  ''' pair.
   ''' </summary>
   Public Overridable Sub SynchronizeInternalListWithExternalList()
     Dim _Sorted As Boolean = _ExternalList.IsSorted _
                              AndAlso TypeOf Me.InternalList Is SortingList(Of T) _
-                             AndAlso DirectCast(Me.InternalList, SortingList(Of T)).IsSorted
+                             AndAlso DirectCast(Me.InternalList, SortingList(Of T)).IsSorted _
+                             AndAlso Not (TypeOf _ExternalList Is SortingList(Of T) AndAlso DirectCast(_ExternalList, SortingList(Of T)).CombinedSortDescriptions.Count = 0)
     Dim _Items As New List(Of T)(_ExternalList.Count)
 
     Dim _Source As IEnumerable(Of T) = _ExternalList
@@ -787,7 +794,7 @@ Public Class ThreadSafeView(Of T)
 
     ' The collected items are put in the external comparer's order, which the sorted merge in
     ' SynchronizeLeft needs.
-    If Not _InternalList.IsSorted Then
+    If _Sorted Then
       _Items.Sort(_ExternalList)
     End If
 
@@ -920,7 +927,8 @@ Public Class ThreadSafeView(Of T)
       For j = 0 To listB.Count - 1
         _Found = False
         For k = 0 To listA.Count - 1
-          If CompareEqual(comp, listA(k), listB(j)) Then
+          ' A row of listA that is already matched is not matched again.
+          If _Remove(k) AndAlso CompareEqual(comp, listA(k), listB(j)) Then
             _Found = True
             _Remove(k) = False
             Exit For
@@ -1291,12 +1299,10 @@ Public Class ThreadSafeView(Of T)
           If TypeOf _ExternalList Is SortingList(Of T) Then
             DirectCast(_ExternalList, SortingList(Of T)).BeginSync()
           End If
-          ' An added item is copied only if the view does not already hold the identical item.
-          ' This stops an echo of a change made through the view from being added twice.
+          ' An added item is always copied; BeginExternalChange already stops a change made
+          ' through the view from echoing back.
           If e.ListChangedType = ListChangedType.ItemAdded Then
-            If _ExternalList.ContainsIdentical(Me.InternalList(e.NewIndex)) = False Then
-              _ExternalList.Add(_InternalList(e.NewIndex))
-            End If
+            _ExternalList.Add(_InternalList(e.NewIndex))
           ElseIf (_BeforeDeletedCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
                  OrElse e.ListChangedType = ListChangedType.Reset Then
             'Resynchronize
@@ -1325,7 +1331,10 @@ Public Class ThreadSafeView(Of T)
           ' The index is checked against the external list before reading from it. An
           ' out-of-range index skips mirroring instead of throwing.
           If e.ListChangedType = ListChangedType.ItemDeleted AndAlso e.NewIndex >= 0 AndAlso e.NewIndex < _ExternalList.Count Then
-            _InternalList.Remove(_ExternalList(e.NewIndex))
+            ' An item the view's own filter has just held back stays in the source.
+            If Not (TypeOf _ExternalList Is SortingList(Of T) AndAlso DirectCast(_ExternalList, SortingList(Of T)).FilteredItems.Contains(_ExternalList(e.NewIndex))) Then
+              _InternalList.Remove(_ExternalList(e.NewIndex))
+            End If
             _BeforeDeleteCalled = True
           End If
         Finally
@@ -1353,16 +1362,9 @@ Public Class ThreadSafeView(Of T)
             DirectCast(_InternalList, SortingList(Of T)).BeginSync()
           End If
           If e.ListChangedType = ListChangedType.ItemAdded Then
+            ' BeginInternalChange already stops a change of the source from echoing back.
             If e.NewIndex >= 0 AndAlso e.NewIndex < _ExternalList.Count Then
-              ' A SortingList is tested for the identical item, and other lists by Contains
-              ' (equality).
-              If TypeOf _InternalList Is SortingList(Of T) Then
-                If DirectCast(_InternalList, SortingList(Of T)).ContainsIdentical(_ExternalList(e.NewIndex)) = False Then
-                  _InternalList.Add(_ExternalList(e.NewIndex))
-                End If
-              ElseIf _InternalList.Contains(_ExternalList(e.NewIndex)) = False Then
-                _InternalList.Add(_ExternalList(e.NewIndex))
-              End If
+              _InternalList.Add(_ExternalList(e.NewIndex))
             End If
           ElseIf (_BeforeDeleteCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
                  OrElse e.ListChangedType = ListChangedType.Reset Then

@@ -1145,7 +1145,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Try
     End Function
     Public Overloads Function Swap(ByVal srcItem As Object, ByVal destItem As Object) As T
-        If (TypeOf srcItem Is T AndAlso TypeOf destItem Is T) Then
+        If (srcItem Is Nothing OrElse TypeOf srcItem Is T) AndAlso (destItem Is Nothing OrElse TypeOf destItem Is T) Then
             Return Swap(DirectCast(srcItem, T), DirectCast(destItem, T))
         ElseIf destItem IsNot Nothing Then
             Throw New InvalidCastException(String.Concat("Unable to cast this item from ", destItem.GetType.Name, " to ", GetType(T).Name, " for the Swap Method of ThreadSafeView."))

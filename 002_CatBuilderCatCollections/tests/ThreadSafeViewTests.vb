@@ -87,6 +87,71 @@ Public Class ThreadSafeViewTests
     End Sub
 
     <TestMethod>
+    Public Sub ItemsWithEqualSortValuesAreKeptBothWays()
+        Dim view As ThreadSafeView(Of Person) = ViewOver("c", "a")
+        _Source.Add(New Person("c"))
+        Assert.AreEqual("a,c,c", Person.Names(view))
+        view.Add(New Person("h"))
+        view.Add(New Person("h"))
+        Dim twice As New Person("k")
+        view.Add(twice)
+        view.Add(twice)
+        Assert.AreEqual("a,c,c,h,h,k,k", Person.Names(_Source))
+        view.Remove(twice)
+        Assert.AreEqual("a,c,c,h,h,k", Person.Names(_Source))
+        Assert.AreEqual("a,c,c,h,h,k", Person.Names(view))
+    End Sub
+
+    <TestMethod>
+    Public Sub ItemsTheFilterHoldsBackStayInTheSource()
+        Dim labels = Function(__items As IEnumerable(Of Person)) String.Join(",", __items.Select(Function(p) p.Label))
+        Dim holdBackA1 As Predicate(Of Person) = Function(p As Person) p.Name = "a" AndAlso p.Id = 1
+
+        ' Buffered in a view with its own list, then pushed to it.
+        Dim own As New ThreadSafeView(Of Person)(True, ByName, True)
+        own.AddRange({New Person("b"), New Person("a", 1), New Person("a", 2)})
+        own.Add(New Person("c"))
+        own.BufferChanges = False
+        own.FilterPredicate = holdBackA1
+        Assert.AreEqual("a#1,a#2,b#0,c#0", labels(DirectCast(own.InternalItems, SortingList(Of Person))))
+
+        ' A caller's unsorted source under a sorted view.
+        Dim source As New SortingList(Of Person)()
+        source.AddRange({New Person("a", 1), New Person("a", 2), New Person("b")})
+        Dim view As New ThreadSafeView(Of Person)(source, ByName, True)
+        view.FilterPredicate = holdBackA1
+        Assert.AreEqual("a#1,a#2,b#0", labels(source))
+
+        ' An edit that the filter now holds back.
+        view.KeepFiltered = True
+        view.FilterPredicate = Function(p As Person) p.Name = "z"
+        source(2).Name = "z"
+        Assert.AreEqual("a,a", Person.Names(view))
+        Assert.AreEqual(3, source.Count)
+    End Sub
+
+    <TestMethod>
+    Public Sub ViewsWithoutSortLevelsKeepTheirSources()
+        Dim sharedLock As New ReadWriteLocker(True)
+        Dim firstSource As New SortingList(Of Person)(True, ByName)
+        firstSource.Add(New Person("a"))
+        Dim first As New ThreadSafeView(Of Person)(firstSource, True, sharedLock, True)
+        Dim source As New SortingList(Of Person)(True, ByName)
+        source.Add(New Person("b"))
+        Dim second As New ThreadSafeView(Of Person)(source, True, sharedLock, True)
+        For Each item As Person In first
+            second.Add(New Person("c"))
+        Next
+        Assert.AreEqual("b,c", Person.Names(source))
+        second.AddRange({New Person("d")})
+        Assert.AreEqual("b,c,d", Person.Names(source))
+
+        Dim noSorts As New ThreadSafeView(Of Person)(firstSource, True, CType(Nothing, ListSortDescriptionCollection))
+        noSorts.AddRange({New Person("e")})
+        Assert.AreEqual("a,e", Person.Names(firstSource))
+    End Sub
+
+    <TestMethod>
     Public Sub ChangesWhileReadingAreReplayedInOrder()
         Dim view As New ThreadSafeView(Of Person)(New SortingList(Of Person)(), Nothing, True)
         _Source = DirectCast(view.InternalItems, SortingList(Of Person))
@@ -102,7 +167,10 @@ Public Class ThreadSafeViewTests
         Assert.AreEqual("x,y,a,b,c,d", Person.Names(view))
         Assert.AreEqual("a,b,c,d,x,y", Person.Names(_Source.OrderBy(Function(p) p.Name)))
         For Each item As Person In view
-            If item.Name = "x" Then view.Move(0, 5)
+            If item.Name = "x" Then
+                view.Move(0, 5)
+                Assert.IsFalse(view.Move(9, 0), "answers as outside a read")
+            End If
         Next
         Assert.AreEqual("y,a,b,c,d,x", Person.Names(view))
 
@@ -204,6 +272,7 @@ Public Class ThreadSafeViewTests
         Dim old As Person = view(0)
         Assert.AreSame(old, view.Swap(0, CObj(New Person("a2"))))
         Assert.AreEqual(3, view.RemoveIdentical(CObj(New Person("d"))))
+        Assert.IsNull(view.Swap(CObj(Nothing), CObj(New Person("z"))))
         Assert.AreEqual("a2,b,c", Person.Names(view))
     End Sub
 
