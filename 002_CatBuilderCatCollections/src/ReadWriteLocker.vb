@@ -256,15 +256,12 @@ Public Class ReadWriteLocker
     End Sub
 
     Public Sub UnlockForWriting() Implements IComplexReadWriteLocker.UnlockForWriting
+        ' RemoveWriteLock lowers the count itself before it wakes the waiting threads.
         If Me.IsThreadSafe = True Then
             Me.RemoveWriteLock()
+        Else
+            Threading.Interlocked.Decrement(Me._WriteLockCount)
         End If
-        Threading.Interlocked.Decrement(Me._WriteLockCount)
-        ' Waiting threads are woken once the count has dropped, so a woken reader sees the
-        ' released write.
-        SyncLock Me._SyncWaiter
-            Me.PulseWaitingThreads()
-        End SyncLock
         Me.OnUnlockedForWriting()
         Me.OnInternalUnlocked()
     End Sub
@@ -790,7 +787,8 @@ Public Class ReadWriteLocker
             ' Throws SynchronizationLockException when no lock was granted.
             If Me._RunningThreadCount > 0 Then
                 Threading.Interlocked.Decrement(Me._RunningThreadCount)
-                ' The owner stays until the thread releases its last (outer) write lock.
+                ' Clears the owner and lowers the count before pulsing, so woken threads see the write
+                ' as released. The owner stays until the thread releases its last (outer) write lock.
                 SyncLock Me._SyncRoot
                     If Me._LockedThreads.TryGetValue(__currentThreadId, __weight) = True AndAlso __weight > 0 Then
                         Me._LockedThreads.Item(__currentThreadId) = __weight - 1
@@ -801,6 +799,8 @@ Public Class ReadWriteLocker
                         Me._WriteThreadId = If(Me._LockedThreads.Count > 0, Me._LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
+                Threading.Interlocked.Decrement(Me._WriteLockCount)
+                Me.PulseWaitingThreads()
             Else
                 Throw New Threading.SynchronizationLockException("Unbalanced acquire/release write lock detected.")
             End If

@@ -382,16 +382,12 @@ Public Class ReadWriteLocker
     '''  This method does not check if we pulse the read/write semaphore.
     ''' </summary>
     Public Sub UnlockForWriting() Implements IComplexReadWriteLocker.UnlockForWriting
+        ' RemoveWriteLock lowers the count itself before it wakes the waiting threads.
         If (IsThreadSafe) Then
             RemoveWriteLock()
+        Else
+            Interlocked.Decrement(_WriteLockCount)
         End If
-
-        Interlocked.Decrement(_WriteLockCount)
-        ' Waiting threads are woken once the count has dropped, so a woken reader sees the
-        ' released write.
-        SyncLock _SyncWaiter
-            PulseWaitingThreads()
-        End SyncLock
 
         OnUnlockedForWriting()
         OnInternalUnlocked()
@@ -1035,6 +1031,9 @@ Public Class ReadWriteLocker
                         _WriteThreadId = If(_LockedThreads.Count > 0, _LockedThreads.Keys.First(), NoThreadId)
                     End If
                 End SyncLock
+                ' The count drops before the pulse, so a woken reader sees the released write.
+                Interlocked.Decrement(_WriteLockCount)
+                PulseWaitingThreads()
             Else
                 Throw New SynchronizationLockException("Unbalanced acquire/release write lock detected.")
             End If
