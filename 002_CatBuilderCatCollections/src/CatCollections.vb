@@ -113,10 +113,11 @@ Public Class WeakHandle
         If (System.Object.ReferenceEquals(lhs, rhs)) Then
             Return True
         ElseIf (TypeOf (lhs) Is WeakHandle AndAlso TypeOf (rhs) Is WeakHandle) Then
-            ' Two handles match when they share a target or their recorded hash codes agree, so a
-            ' handle whose target was collected still matches a live handle to an object with the
-            ' same hash code. Distinct objects with equal hash codes also count as equal.
-            If DirectCast(lhs, WeakHandle).Target IsNot DirectCast(rhs, WeakHandle).Target AndAlso DirectCast(lhs, WeakHandle).HashCode <> DirectCast(rhs, WeakHandle).HashCode Then Return False
+            ' Two handles match when they share a live target or their recorded hash codes agree,
+            ' so a handle whose target was collected still matches a live handle to an object with
+            ' the same hash code. Distinct objects with equal hash codes also count as equal; two
+            ' collected targets match only by hash code.
+            If (DirectCast(lhs, WeakHandle).Target IsNot DirectCast(rhs, WeakHandle).Target OrElse DirectCast(lhs, WeakHandle).Target Is Nothing) AndAlso DirectCast(lhs, WeakHandle).HashCode <> DirectCast(rhs, WeakHandle).HashCode Then Return False
 
             Return True
         ElseIf (TypeOf (lhs) Is WeakHandle) Then
@@ -163,14 +164,15 @@ Public Class WeakHandle
     End Function
 
     Private Function IEqualityComparer_GetHashCode(obj As Object) As Integer Implements System.Collections.IEqualityComparer.GetHashCode
-        ' Objects that are neither this handle, its target nor another handle all hash to -1.
+        ' Objects that are neither this handle, its target nor another handle hash as they do
+        ' themselves, as Equals matches them by hash code; Nothing hashes to -1.
         If obj Is Me OrElse obj Is Target Then
             Return HashCode
         ElseIf (TypeOf (obj) Is WeakHandle) Then
             Return DirectCast(obj, WeakHandle).HashCode
         End If
 
-        Return -1
+        Return If(obj Is Nothing, -1, obj.GetHashCode())
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
@@ -279,12 +281,14 @@ Public NotInheritable Class WeakHandleArray
             End SyncLock
         End Get
         Set(Value As Object)
-            ' RemoveAt and Insert each take the lock separately, so another thread can act between
-            ' them. An out-of-range index is ignored by both. With index equal to Count, RemoveAt
-            ' does nothing and Insert appends.
-            RemoveAt(index)
+            ' The lock is held across RemoveAt and Insert, so no other thread acts between them.
+            ' An out-of-range index is ignored by both. With index equal to Count, RemoveAt does
+            ' nothing and Insert appends.
+            SyncLock Me
+                RemoveAt(index)
 
-            Insert(index, Value)
+                Insert(index, Value)
+            End SyncLock
         End Set
     End Property
 
@@ -303,8 +307,8 @@ Public NotInheritable Class WeakHandleArray
         End If
 
         ' A collected entry can still be matched through its recorded hash code, by any object
-        ' whose hash code equals it.
-        Return _HashCodes.Item(index) = item.GetHashCode
+        ' whose hash code equals it. A live entry matches only its own target.
+        Return itemt Is Nothing AndAlso _HashCodes.Item(index) = item.GetHashCode
     End Function
 
     Public Function IndexOf(item As Object) As Integer Implements System.Collections.Generic.IList(Of Object).IndexOf
@@ -568,6 +572,13 @@ Public NotInheritable Class WeakHandleArray
         GC.SuppressFinalize(Me)
     End Sub
 
+    Protected Overrides Sub Finalize()
+        ' An array dropped without Dispose still frees its handles.
+        Dispose(False)
+
+        MyBase.Finalize()
+    End Sub
+
 #End Region
 
 End Class
@@ -645,17 +656,19 @@ Public NotInheritable Class WeakHandleArray(Of T)
             End SyncLock
         End Get
         Set(Value As T)
-            RemoveAt(index)
+            SyncLock Me
+                RemoveAt(index)
 
-            Insert(index, Value)
+                Insert(index, Value)
+            End SyncLock
         End Set
     End Property
 
     Private Function InternalEquals(item As T, index As Integer) As Boolean
         Dim itemt As Object = _Handles.Item(index).Target
 
-        ' A collected entry reads as Nothing, which matches a Nothing item. Otherwise the match is
-        ' made by the recorded hash code.
+        ' A collected entry reads as Nothing, which matches a Nothing item. Otherwise a collected
+        ' entry is matched by the recorded hash code.
         If Object.ReferenceEquals(item, itemt) Then
             Return True
         End If
@@ -664,7 +677,7 @@ Public NotInheritable Class WeakHandleArray(Of T)
             Return _HashCodes.Item(index) = -1
         End If
 
-        Return _HashCodes.Item(index) = item.GetHashCode
+        Return itemt Is Nothing AndAlso _HashCodes.Item(index) = item.GetHashCode
     End Function
 
     Public Function IndexOf(item As T) As Integer Implements System.Collections.Generic.IList(Of T).IndexOf
@@ -904,6 +917,13 @@ Public NotInheritable Class WeakHandleArray(Of T)
         Dispose(True)
 
         GC.SuppressFinalize(Me)
+    End Sub
+
+    Protected Overrides Sub Finalize()
+        ' An array dropped without Dispose still frees its handles.
+        Dispose(False)
+
+        MyBase.Finalize()
     End Sub
 
 #End Region

@@ -67,13 +67,13 @@ Public Class ReadWriteLocker
     End Property
 
     ''' <summary>
-    ''' Returns True when safety is off or no thread is waiting. Locks that are held with no one
-    ''' waiting do not stop the change.
+    ''' Returns True when no lock is counted, held or waited for, so every lock is released the
+    ''' same way it was taken.
     ''' </summary>
     Private Function NoLocksHeld() As Boolean
 
-        If Me._IsThreadSafe = True AndAlso (Me._WaitingOnReadingCount > 0 OrElse _
-                Me._WaitingOnWritingCount > 0) Then
+        If Me._ReadLockCount > 0 OrElse _
+                Me._WriteLockCount > 0 Then
             Return False
         End If
         Return True
@@ -82,16 +82,17 @@ Public Class ReadWriteLocker
     Public Property IsThreadSafe() As Boolean Implements IReadWriteLocker.IsThreadSafe
         Get
             SyncLock Me._SyncRoot
-                ' After Dispose this reads False whatever was set, so new lock calls skip the
+                ' Once Dispose has taken effect this reads False, so new lock calls skip the
                 ' synchronizing path.
-                Return Me._IsThreadSafe AndAlso Not Me._IsDisposed
+                Return Me._IsThreadSafe
             End SyncLock
         End Get
         Set(ByVal value As Boolean)
             SyncLock Me._SyncRoot
                 If value <> Me._IsThreadSafe Then
-                    ' When threads are waiting, the new value is parked in _CacheIsThreadSafe.
-                    ' OnInternalUnlocked applies it once the read and write counts are both zero.
+                    ' When threads hold or wait for a lock, the new value is parked in
+                    ' _CacheIsThreadSafe. OnInternalUnlocked applies it once the read and write
+                    ' counts are both zero.
                     If Me.NoLocksHeld() Then
                         Me._IsThreadSafe = value
                         Me._CacheIsThreadSafe = Nothing
@@ -316,9 +317,9 @@ Public Class ReadWriteLocker
                 End If
             End If
         End SyncLock
-        ' This stage repeats the check for threads that entered this instance. Unlike the first
-        ' stage, it picks the first priority thread even if that thread has not entered, which can
-        ' leave the caller waiting for it.
+        ' This stage repeats the check for threads that entered this instance. As in the first
+        ' stage, a priority thread that has not entered is not picked, since only its own release
+        ' would end the choice.
         SyncLock Me._AllEnteredLocally
             If Me._SuperRunCountLocally = 0 Then
                 If Me._AllEnteredLocally.Count = Me._AllHardLockedLocally.Count Then
@@ -335,8 +336,6 @@ Public Class ReadWriteLocker
                     End SyncLock
                     If __priorityThreadId <> NoThreadId Then
                         Me._SuperUnlockedLocally = __priorityThreadId
-                    ElseIf _PriorityThreads.Count > 0 Then
-                        Me._SuperUnlockedLocally = _PriorityThreads.Item(0)
                     Else
                         Me._SuperUnlockedLocally = currentThreadId
                     End If
@@ -356,9 +355,9 @@ Public Class ReadWriteLocker
         SyncLock Me._SyncRoot
             ' _WriteLockCount is raised before AddWriteLock, so it includes requests that are
             ' still waiting. When the two counts are equal, no write request has been granted. The
-            ' write owner must also be nobody or this thread.
-            If Me._WaitingOnWritingCount = Me._WriteLockCount AndAlso _
-                (Me._WriteThreadId = NoThreadId OrElse Me._WriteThreadId = currentThreadId) Then Return False
+            ' write owner must also be nobody; the owner itself may always read.
+            If (Me._WaitingOnWritingCount = Me._WriteLockCount AndAlso _
+                Me._WriteThreadId = NoThreadId) OrElse Me._WriteThreadId = currentThreadId Then Return False
             Return True
         End SyncLock
     End Function
@@ -412,8 +411,6 @@ Public Class ReadWriteLocker
                     End SyncLock
                     If __priorityThreadId <> NoThreadId Then
                         Me._SuperUnlockedLocally = __priorityThreadId
-                    ElseIf _PriorityThreads.Count > 0 Then
-                        Me._SuperUnlockedLocally = _PriorityThreads.Item(0)
                     Else
                         Me._SuperUnlockedLocally = currentThreadId
                     End If
@@ -922,8 +919,8 @@ Public Class ReadWriteLocker
             '  nobody else will lock it ever!
             Me._IsDisposed = True
             If disposing = True Then
-                ' Turning safety off may be deferred if threads are still waiting. When called
-                ' with disposing False, only the flag is set.
+                ' Turning safety off is deferred while threads hold or wait for a lock. When
+                ' called with disposing False, only the flag is set.
                 Me.IsThreadSafe = False 'try and dispose the lock immediately
             End If
         End If

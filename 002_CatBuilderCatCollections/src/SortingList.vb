@@ -1500,7 +1500,7 @@ Public Class SortingList(Of T)
     Protected Function CheckSorted() As Boolean
         If Not IsSorted AndAlso Not _List Is Nothing Then
             For i As Integer = 0 To _List.Count - 2
-                If Compare(_List(i), _List(i + 1)) = -1 Then Return False
+                If Compare(_List(i), _List(i + 1)) > 0 Then Return False
             Next
         End If
 
@@ -1647,7 +1647,7 @@ Public Class SortingList(Of T)
                     '  a default sorting value
                     val = CType(x, IComparable).CompareTo(y)
                 ElseIf TypeOf y Is IComparable Then
-                    val = CType(y, IComparable).CompareTo(x)
+                    val = -CType(y, IComparable).CompareTo(x)
                 Else
                     'not comparable, compare ToString
                     val = String.Compare(x.ToString(), y.ToString())
@@ -1671,7 +1671,7 @@ Public Class SortingList(Of T)
             If TypeOf LhsItem Is IComparable Then
                 Return CType(LhsItem, IComparable).CompareTo(RhsItem)
             ElseIf TypeOf RhsItem Is IComparable Then
-                Return CType(RhsItem, IComparable).CompareTo(LhsItem)
+                Return -CType(RhsItem, IComparable).CompareTo(LhsItem)
             End If
         End If
 
@@ -1997,7 +1997,9 @@ Public Class SortingList(Of T)
                 If Me.IsItemFiltered(item) Then
                     _FilteredItems.Add(item)
                 Else
-                    Add(item)
+                    ' Returned through InsertInternal, so AllowAdd, which limits the callers only,
+                    ' does not drop it.
+                    InsertInternal(_List.Count, item)
                 End If
                 filteredCount += 1
             End While
@@ -2011,7 +2013,7 @@ Public Class SortingList(Of T)
     Public Sub RemoveFilter() Implements System.ComponentModel.IBindingListView.RemoveFilter, IPartialBindingListView.RemoveFilter
         _FilterDefinition = Nothing
         _FilterPredicate = Nothing
-        ' Refiltering with no filter returns every filtered item to the list, subject to Add.
+        ' Refiltering with no filter returns every filtered item to the list.
         ApplyFilter()
     End Sub
 #End Region

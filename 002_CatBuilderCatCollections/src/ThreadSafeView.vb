@@ -561,6 +561,11 @@ Public Class ThreadSafeView(Of T)
   End Function
 
   Protected Overrides Function InternalRemove(ByVal item As T) As Boolean
+    ' While reading, the removal is only queued, as in InternalRemoveAt.
+    If Me.IsReading Then
+      _ItemsRemovedCache.Add(item)
+      Return _ExternalList.Contains(item)
+    End If
     Return _ExternalList.Remove(item)
   End Function
 

@@ -73,10 +73,12 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             If Not Contains(item) Then
                 If item.ListChangedType = ListChangedType.Reset Then
                     ' Only a Reset arriving while none is queued purges the queue; other
-                    ' Resets are kept or dropped by Contains alone.
+                    ' Resets are kept or dropped by Contains alone. An index past the kept
+                    ' entries appends.
                     If Not _ContainsReset Then
                         ClearForReset()
                     End If
+                    index = Math.Min(index, _List.Count)
                 ElseIf _ContainsReset Then
                     Exit Sub
                 End If
@@ -203,7 +205,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
                 If queued.ListChangedType = ListChangedType.Reset AndAlso item.ListChangedType <> ListChangedType.Reset Then
                     Return True
                 ElseIf item.ListChangedType = queued.ListChangedType Then
-                    Return Object.Equals(item, queued)
+                    Return New ItemListChangedEventArgs(_ItemList, item).Equals(queued)
                 End If
             Next
 
@@ -1316,8 +1318,12 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 #Region " CopyTo Array Methods "
 
     Public Sub CopyTo(ByVal array As T(), ByVal arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of T).CopyTo
-        ' Copies from ExternalCollection directly, without taking this view's lock.
-        ExternalCollection.CopyTo(array, arrayIndex)
+        Try
+            LockForReading()
+            ExternalCollection.CopyTo(array, arrayIndex)
+        Finally
+            UnlockForReading()
+        End Try
     End Sub
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
         Try

@@ -16,6 +16,12 @@ Public Class WeakTarget(Of T As Class, E As EventArgs)
 
 	Public Sub New(ByVal handler As EventHandler(Of E), ByVal unregister As UnregisterCallback(Of E))
 		_Target = New WeakHandle(handler.Target)
+		' A Shared method has no subscriber to hold weakly, so the handler itself is kept and
+		' called.
+		If handler.Method.IsStatic Then
+			_EventHandler = handler
+			Exit Sub
+		End If
 		' No instance is bound, so the subscriber is not captured. It is supplied as the first
 		' argument on each call.
 		_OpenHandler = CType([Delegate].CreateDelegate(GetType(OpenEventHandler), Nothing, handler.Method), OpenEventHandler)

@@ -17,6 +17,12 @@ Public Class WeakListChangedTarget(Of T As Class)
 
 	Public Sub New(ByVal handler As ListChangedEventHandler, ByVal unregister As UnregisterListChangedCallback)
 		_Target = New WeakHandle(handler.Target)
+		' A Shared method has no subscriber to hold weakly, so the handler itself is kept and
+		' called.
+		If handler.Method.IsStatic Then
+			_EventHandler = handler
+			Exit Sub
+		End If
 		' The delegate is built with no bound instance, so the subscriber is passed in as the
 		' first argument on each call rather than being captured.
 		_OpenHandler = CType([Delegate].CreateDelegate(GetType(OpenEventHandler), Nothing, handler.Method), OpenEventHandler)

@@ -18,6 +18,12 @@ Public Class WeakPropertyChangedTarget(Of T As Class)
 
 	Public Sub New(ByVal handler As PropertyChangedEventHandler, ByVal unregister As UnregisterPropertyChangedCallback)
 		_Target = New WeakHandle(handler.Target)
+		' A Shared method has no subscriber to hold weakly, so the handler itself is kept and
+		' called.
+		If handler.Method.IsStatic Then
+			_EventHandler = handler
+			Exit Sub
+		End If
 		' Open delegate with no bound instance. The subscriber is supplied as the first
 		' argument on every call, so it is never captured.
 		_OpenHandler = CType([Delegate].CreateDelegate(GetType(OpenEventHandler), Nothing, handler.Method), OpenEventHandler)

@@ -94,7 +94,7 @@ Public Class SortingListTests
     End Sub
 
     <TestMethod>
-    Public Sub FilterWorksWithRemovalRefusedAndClearsByPredicate()
+    Public Sub FilterWorksWithRemovalOrAddingRefusedAndClearsByPredicate()
         Dim list As SortingList(Of Person) = Sorted("a", "b", "c")
         list.KeepFiltered = True
         list.AllowRemove = False
@@ -108,6 +108,13 @@ Public Class SortingListTests
         Assert.AreEqual("c", Person.Names(list))
         list.FilterPredicate = Nothing
         Assert.IsNull(list.FilterDefinition)
+        Assert.AreEqual("b,b2,c", Person.Names(list))
+
+        ' Items the filter lets through again come back even with adding refused.
+        list.AllowAdd = False
+        list.FilterPredicate = Function(p As Person) p.Name = "c"
+        Assert.AreEqual("b,b2", Person.Names(list))
+        list.RemoveFilter()
         Assert.AreEqual("b,b2,c", Person.Names(list))
     End Sub
 

@@ -15,8 +15,12 @@ Public Class SupportTests
     ''' </summary>
     Private Class Listener
         Public Count As Integer
+        Public Shared SharedCount As Integer
         Public Sub OnEvent(ByVal sender As Object, ByVal e As EventArgs)
             Count += 1
+        End Sub
+        Public Shared Sub OnSharedEvent(ByVal sender As Object, ByVal e As EventArgs)
+            SharedCount += 1
         End Sub
         Public Sub OnListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
             Count += 1
@@ -34,6 +38,11 @@ Public Class SupportTests
         __propertyChanged.AddHandler(AddressOf gone.OnPropertyChanged)
         __handles.Add(gone)
     End Sub
+
+    <MethodImpl(MethodImplOptions.NoInlining)>
+    Private Shared Function GoneHandles() As WeakHandle()
+        Return {New WeakHandle(New Listener()), New WeakHandle(New Listener())}
+    End Function
 
     <TestMethod>
     Public Sub FilterCriteriaAndDefinitionsMatchItems()
@@ -82,7 +91,9 @@ Public Class SupportTests
         listChanged.AddHandler(AddressOf kept.OnListChanged)
         propertyChanged.AddHandler(AddressOf kept.OnPropertyChanged)
         weakItems.Add(kept)
+        events.AddHandler(AddressOf Listener.OnSharedEvent)
         SubscribeGoneListener(events, listChanged, propertyChanged, weakItems)
+        Dim gone As WeakHandle() = GoneHandles()
         GC.Collect()
         GC.WaitForPendingFinalizers()
         GC.Collect()
@@ -92,6 +103,7 @@ Public Class SupportTests
         listChanged.RaiseEvent(Me, New ListChangedEventArgs(ListChangedType.Reset, -1))
         propertyChanged.RaiseEvent(Me, New PropertyChangedEventArgs("Name"))
         Assert.AreEqual(3, kept.Count)
+        Assert.AreEqual(1, Listener.SharedCount)
         Assert.AreEqual(1, weakItems.CleanUp())
         Assert.AreEqual(1, weakItems.Count)
         Assert.IsTrue(weakItems.Contains(kept))
@@ -107,6 +119,14 @@ Public Class SupportTests
         Assert.IsTrue(handle.Equals(kept))
         Assert.IsTrue(WeakHandle.Equals(handle, New WeakHandle(kept)))
         Assert.IsFalse(handle.Equals(New Listener()))
+        ' Two collected targets with different hash codes do not match.
+        Assert.IsFalse(gone(0).IsAlive OrElse gone(1).IsAlive)
+        Assert.IsFalse(WeakHandle.Equals(gone(0), gone(1)))
+        ' An object the handle matches by hash code gets the handle's hash code from it.
+        Dim comparer As IEqualityComparer = New WeakHandle("abc")
+        Dim twin As New String("abc".ToCharArray())
+        Assert.IsTrue(comparer.Equals(comparer, twin))
+        Assert.AreEqual(comparer.GetHashCode(comparer), comparer.GetHashCode(twin))
     End Sub
 
     <TestMethod>
@@ -184,6 +204,51 @@ Public Class SupportTests
         End Using
         reader.Join()
         Assert.IsFalse(locker.IsThreadSafe)
+        ' A lock held with no one waiting keeps the change back too, and so does Dispose, so the
+        ' release still leaves the lock.
+        locker.IsThreadSafe = True
+        Using locker.GetReadLock()
+            locker.IsThreadSafe = False
+            Assert.IsTrue(locker.IsThreadSafe)
+            locker.IsThreadSafe = True
+            locker.Dispose()
+            Assert.IsTrue(locker.IsThreadSafe)
+        End Using
+        Assert.IsFalse(locker.IsCurrentThreadLockedForReading())
+        Assert.IsFalse(locker.IsThreadSafe)
+    End Sub
+
+    <TestMethod>
+    Public Sub OlderLockerDoesNotChooseAPriorityThreadOutsideIt()
+        Dim locker As New ReadWriteLocker(True)
+        Dim elsewhere As New ReadWriteLocker(True)
+        Dim holding As New ManualResetEvent(False)
+        Dim release As New ManualResetEvent(False)
+        Dim priority As New Thread(Sub()
+                                       ReadWriteLocker.UseThisThreadAsPriorityThread = True
+                                       Using elsewhere.GetReadLock()
+                                           holding.Set()
+                                           release.WaitOne()
+                                       End Using
+                                       ReadWriteLocker.UseThisThreadAsPriorityThread = False
+                                   End Sub)
+        priority.Start()
+        holding.WaitOne()
+        Dim bothRead As New Barrier(2)
+        Dim upgrade As ThreadStart = Sub()
+                                         Using locker.GetReadLock()
+                                             bothRead.SignalAndWait()
+                                             locker.GetWriteLock().Dispose()
+                                         End Using
+                                     End Sub
+        Dim one As New Thread(upgrade)
+        Dim two As New Thread(upgrade)
+        one.Start()
+        two.Start()
+        Dim bothDone As Boolean = one.Join(10000) AndAlso two.Join(10000)
+        release.Set()
+        priority.Join()
+        Assert.IsTrue(bothDone)
     End Sub
 
     <TestMethod>

@@ -161,18 +161,19 @@ Public Class ThreadSafeViewTests
                 view.Add(New Person("c"))
                 view.Add(New Person("d"))
                 view.InsertRange(0, {New Person("x"), New Person("y")})
+                Assert.IsTrue(view.Remove(view(1)))
                 Assert.AreEqual(2, _Source.Count)
             End If
         Next
-        Assert.AreEqual("x,y,a,b,c,d", Person.Names(view))
-        Assert.AreEqual("a,b,c,d,x,y", Person.Names(_Source.OrderBy(Function(p) p.Name)))
+        Assert.AreEqual("x,y,a,c,d", Person.Names(view))
+        Assert.AreEqual("a,c,d,x,y", Person.Names(_Source.OrderBy(Function(p) p.Name)))
         For Each item As Person In view
             If item.Name = "x" Then
-                view.Move(0, 5)
+                view.Move(0, 4)
                 Assert.IsFalse(view.Move(9, 0), "answers as outside a read")
             End If
         Next
-        Assert.AreEqual("y,a,b,c,d,x", Person.Names(view))
+        Assert.AreEqual("y,a,c,d,x", Person.Names(view))
 
         ' An edit queued while reading moves the item to its sorted place.
         Dim sorted As ThreadSafeView(Of Person) = ViewOver("a", "b", "c")

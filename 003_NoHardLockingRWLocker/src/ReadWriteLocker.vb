@@ -118,9 +118,9 @@ Public Class ReadWriteLocker
     End Sub
 
     Private Function NoLocksHeld() As Boolean
-        ' True when safety is off or no thread waits for a lock. Threads that hold a lock
-        ' without waiting do not count here.
-        Return Not (_IsThreadSafe AndAlso ((_WaitingOnReadingCount > 0) OrElse (_WaitingOnWritingCount > 0)))
+        ' True when no lock is counted, held or waited for, so every lock is released the same
+        ' way it was taken.
+        Return (_ReadLockCount = 0) AndAlso (_WriteLockCount = 0)
     End Function
 
 #Region "IReadWriteLocker Implementation"
@@ -132,15 +132,15 @@ Public Class ReadWriteLocker
     Public Property IsThreadSafe() As Boolean Implements IReadWriteLocker.IsThreadSafe
         Get
             SyncLock _SyncRoot
-                ' Reads False after Dispose, so the lock methods then only count and raise
-                ' events.
-                Return (_IsThreadSafe AndAlso Not (_IsDisposed))
+                ' Reads False once Dispose has taken effect, so the lock methods then only count
+                ' and raise events.
+                Return _IsThreadSafe
             End SyncLock
         End Get
         Set(ByVal value As Boolean)
             SyncLock _SyncRoot
-                ' The new value takes effect at once only while no thread waits for a read or
-                ' write lock, or while safety is off. Otherwise it is kept in
+                ' The new value takes effect at once only while no thread holds or waits for a
+                ' read or write lock. Otherwise it is kept in
                 ' _CacheIsThreadSafe and OnInternalUnlocked applies it when both lock counts
                 ' reach 0. Setting the current value again drops a parked one, so the last
                 ' value set wins.
@@ -352,9 +352,9 @@ Public Class ReadWriteLocker
     Public Sub TryLockForReading() Implements IComplexReadWriteLocker.TryLockForReading
         Interlocked.Increment(_ReadLockCount)
         If (IsThreadSafe) Then
-            ' True skips the wait loop, so the thread is registered as a holder at once even
-            ' while another thread writes.
-            AddReadLock(True)
+            ' A try-lock waits like any other lock, so it never reads while another thread
+            ' writes.
+            AddReadLock(False)
         End If
         OnLockedForReading()
     End Sub
@@ -399,9 +399,9 @@ Public Class ReadWriteLocker
     Public Sub TryLockForWriting() Implements IComplexReadWriteLocker.TryLockForWriting
         Interlocked.Increment(_WriteLockCount)
         If (IsThreadSafe) Then
-            ' True skips the wait loop, so the thread is registered as a holder at once even
-            ' while other threads read or write.
-            AddWriteLock(True)
+            ' A try-lock waits like any other lock, so it never writes while other threads
+            ' read or write.
+            AddWriteLock(False)
         End If
         OnLockedForWriting()
     End Sub
@@ -495,16 +495,12 @@ Public Class ReadWriteLocker
                         Next
                     End SyncLock
 
+                    ' As in the shared selection, a priority thread that has not entered this
+                    ' instance is not chosen, since only its own release would end the choice.
                     If (priorThreadId <> NoThreadId) Then
                         _SuperUnlockedLocally = priorThreadId
                     Else
-                        ' Unlike the shared selection, a registered priority thread is chosen
-                        ' here even if it has not entered this instance.
-                        If (_PriorityThreads.Count > 0) Then
-                            _SuperUnlockedLocally = _PriorityThreads(0)
-                        Else
-                            _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
-                        End If
+                        _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
 
                     'Making the nobody wait to current thread (maybe a suprunner lock is the first running thread of the two threads (last exiting do-while-method!))
@@ -526,13 +522,13 @@ Public Class ReadWriteLocker
         End SyncLock
 
         SyncLock (_SyncRoot)
-            ' A reader may go on only when every counted write lock is a waiting one and no
-            ' other thread owns _WriteThreadId. _WriteLockCount is raised before AddWriteLock
-            ' runs, so a writer that holds the lock or is still acquiring it blocks readers.
-            ' Example: write count 1 and waiting 0 makes the reader wait; write count 1,
-            ' waiting 1 and no write owner lets it in.
-            Return Not ((_WaitingOnWritingCount = _WriteLockCount) AndAlso
-                ((_WriteThreadId = NoThreadId) OrElse (_WriteThreadId = currentThreadId)))
+            ' The write owner may always read. Any other reader may go on only when every
+            ' counted write lock is a waiting one and no thread owns _WriteThreadId.
+            ' _WriteLockCount is raised before AddWriteLock runs, so a writer that holds the
+            ' lock or is still acquiring it blocks readers. Example: write count 1 and waiting
+            ' 0 makes the reader wait; write count 1, waiting 1 and no write owner lets it in.
+            Return Not (((_WaitingOnWritingCount = _WriteLockCount) AndAlso (_WriteThreadId = NoThreadId)) OrElse
+                (_WriteThreadId = currentThreadId))
         End SyncLock
 
     End Function
@@ -601,11 +597,7 @@ Public Class ReadWriteLocker
                     If (priorThreadId <> NoThreadId) Then
                         _SuperUnlockedLocally = priorThreadId
                     Else
-                        If (_PriorityThreads.Count > 0) Then
-                            _SuperUnlockedLocally = _PriorityThreads(0)
-                        Else
-                            _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
-                        End If
+                        _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
 
                     'Making the nobody wait to current thread (maybe a suprunner lock is the first running thread of the two threads (last exiting do-while-method!))
@@ -745,9 +737,9 @@ Public Class ReadWriteLocker
 
                     'If the method is called outside with thegetlock object then reading as a reader and writing as a writer is possible
                     If Not tryAddReadLock Then
-                        ' Reached only for blocking locks. A try-lock skips the loop and falls
-                        ' through to be registered as a holder below even when the check said
-                        ' to wait, so no failure reaches the caller.
+                        ' Every lock, try-locks included, comes here; True would skip the
+                        ' loop and register the thread as a holder even when the check said
+                        ' to wait.
                         While NeedsLockedForReading(currentThreadId)
                             ' Monitor.Wait releases _SyncWaiter so other threads can lock and
                             ' unlock, then returns on a pulse or after LockTimeoutMs. A
@@ -1130,8 +1122,8 @@ Public Class ReadWriteLocker
         If Not (Me._IsDisposed) Then
             _IsDisposed = True
             If (disposing) Then
-                ' Nothing converts to False here; with _IsDisposed already True the getter
-                ' reads False either way.
+                ' Nothing converts to False here. While a lock is still counted, the change
+                ' waits for its release, so the holder releases it as it was taken.
                 Me.IsThreadSafe = Nothing
             End If
         End If

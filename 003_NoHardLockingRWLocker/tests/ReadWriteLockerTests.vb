@@ -55,15 +55,20 @@ Public Class ReadWriteLockerTests
         Dim watch As Stopwatch = Stopwatch.StartNew()
         Using locker.GetWriteLock()
             Assert.IsFalse(locker.IsSuperThreadRunning)
+            ' The write owner reads without the choice made when every entered thread waits.
+            Using locker.GetReadLock()
+                Assert.IsFalse(locker.IsSuperThreadRunning)
+            End Using
         End Using
         Assert.IsTrue(watch.ElapsedMilliseconds < 3000)
     End Sub
 
     <TestMethod>
-    Public Sub TryLocksReturnAtOnceWhileAnotherThreadWrites()
+    Public Sub TryLocksWaitWhileAnotherThreadWrites()
         Dim locker As New ReadWriteLocker(True)
         Dim holding As New ManualResetEvent(False)
         Dim release As New ManualResetEvent(False)
+        Dim entered As New ManualResetEvent(False)
         Dim writer As Thread = Start(Sub()
                                          Using locker.GetWriteLock()
                                              holding.Set()
@@ -71,17 +76,19 @@ Public Class ReadWriteLockerTests
                                          End Using
                                      End Sub)
         holding.WaitOne()
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Using locker.TryGetReadLock()
-            Using locker.TryGetWriteLock()
-                Assert.AreEqual(2, locker.WriteLockCount)
-                Assert.AreEqual(1, locker.ReadLockCount)
-            End Using
-        End Using
-        Assert.IsTrue(watch.ElapsedMilliseconds < 3000)
-        Assert.AreEqual(1, locker.LockCount)
+        Dim tryer As Thread = Start(Sub()
+                                        Using locker.TryGetReadLock()
+                                            Using locker.TryGetWriteLock()
+                                                entered.Set()
+                                            End Using
+                                        End Using
+                                    End Sub)
+        Assert.IsFalse(entered.WaitOne(500))
+        Assert.AreEqual(1, locker.WaitingOnReading)
         release.Set()
+        Assert.IsTrue(entered.WaitOne(10000))
         writer.Join()
+        tryer.Join()
         Assert.AreEqual(0, locker.LockCount)
     End Sub
 
@@ -132,7 +139,16 @@ Public Class ReadWriteLockerTests
         Assert.IsFalse(locker.IsThreadSafe)
         locker.IsThreadSafe = True
         Assert.IsTrue(locker.IsThreadSafe)
-        locker.Dispose()
+        ' A lock held with no one waiting keeps the change back too, and so does Dispose, so
+        ' the release still leaves the lock.
+        Using locker.GetReadLock()
+            locker.IsThreadSafe = False
+            Assert.IsTrue(locker.IsThreadSafe)
+            locker.IsThreadSafe = True
+            locker.Dispose()
+            Assert.IsTrue(locker.IsThreadSafe)
+        End Using
+        Assert.IsFalse(locker.IsCurrentThreadLockedForReading())
         Assert.IsFalse(locker.IsThreadSafe)
     End Sub
 
@@ -200,6 +216,36 @@ Public Class ReadWriteLockerTests
             Assert.IsTrue(worker.Join(30000))
         Next
         Assert.IsTrue(order.IndexOf("A") < order.IndexOf("B"), String.Join(",", order))
+    End Sub
+
+    <TestMethod>
+    Public Sub PriorityThreadOutsideTheLockerIsNotChosenForIt()
+        Dim locker As New ReadWriteLocker(True)
+        Dim elsewhere As New ReadWriteLocker(True)
+        Dim holding As New ManualResetEvent(False)
+        Dim release As New ManualResetEvent(False)
+        Dim priority As Thread = Start(Sub()
+                                           ReadWriteLocker.UseThisThreadAsPriorityThread = True
+                                           Using elsewhere.GetReadLock()
+                                               holding.Set()
+                                               release.WaitOne()
+                                           End Using
+                                           ReadWriteLocker.UseThisThreadAsPriorityThread = False
+                                       End Sub)
+        holding.WaitOne()
+        Dim bothRead As New Barrier(2)
+        Dim upgrade As ThreadStart = Sub()
+                                         Using locker.GetReadLock()
+                                             bothRead.SignalAndWait()
+                                             locker.GetWriteLock().Dispose()
+                                         End Using
+                                     End Sub
+        Dim one As Thread = Start(upgrade)
+        Dim two As Thread = Start(upgrade)
+        Dim bothDone As Boolean = one.Join(10000) AndAlso two.Join(10000)
+        release.Set()
+        priority.Join()
+        Assert.IsTrue(bothDone)
     End Sub
 
     <TestMethod>
