@@ -19,6 +19,7 @@ namespace TestProject1
         private int _SecondAddWriteCount;
         private int _SecondRemoveWriteCount;
         private int _FinalRemoveWriteCount;
+        private Exception _WorkerFailure;
         public UnitTest1()
         {
             _IsBusy = 0;
@@ -117,18 +118,20 @@ namespace TestProject1
         public void PerformRandomTestInClonedUnitTest()
         {
             int i = 0;
+            List<UnitTest1> clones = new List<UnitTest1>();
             do
             {
                 // Each clone's workers decrement the clone's own _IsBusy, so the wait loop below
-                // sees only this instance's count and can return before cloned workers finish.
-                Clone().StartRandomTest();
+                // waits for every clone's count.
+                clones.Add(Clone());
+                clones[i].StartRandomTest();
                 i += 1;
             }
             while (!(i > 17));
-            // The test method returns only once every queued worker has lowered _IsBusy; an
-            // exception in a worker before that decrement leaves the loop waiting forever.
-            while (_IsBusy > 0)
+            // The test method returns only once every queued worker has lowered _IsBusy.
+            while (clones.Exists(clone => clone._IsBusy > 0))
                 Thread.Sleep(500);
+            clones.ForEach(clone => clone.AssertNoWorkerFailed());
         }
         public void PerformRandomTest()
         {
@@ -141,13 +144,33 @@ namespace TestProject1
             while (!(i > 25));
             while (_IsBusy > 0)
                 Thread.Sleep(500);
+            AssertNoWorkerFailed();
+        }
+        /// <summary>
+        /// A worker that threw has lowered _IsBusy too; its exception fails the test here.
+        /// </summary>
+        private void AssertNoWorkerFailed()
+        {
+            if (_WorkerFailure != null)
+                Assert.Fail(_WorkerFailure.ToString());
         }
         public void StartRandomTest()
         {
             // The increment comes before queuing so the wait loop cannot see zero before the
             // worker has started.
             Interlocked.Increment(ref _IsBusy);
-            ThreadPool.QueueUserWorkItem(new WaitCallback(ProcessRandomTest));
+            ThreadPool.QueueUserWorkItem(context =>
+            {
+                try
+                {
+                    ProcessRandomTest(context);
+                }
+                catch (Exception ex)
+                {
+                    _WorkerFailure = ex;
+                    Interlocked.Decrement(ref _IsBusy);
+                }
+            });
         }
         public void ProcessRandomTest(object context)
         {
@@ -322,9 +345,12 @@ namespace TestProject1
         public IDisposable GetRandomLock()
         {
             List<IDisposable> locks = new List<IDisposable>();
+            // One generator for all nine, since generators made within one clock tick share their
+            // seed.
+            Random random = new Random();
             foreach (ReadWriteLocker rwl in _Locks)
             {
-                if (new Random().Next(0, 2) == 1)
+                if (random.Next(0, 2) == 1)
                     locks.Add(rwl.GetReadLock());
                 else
                     locks.Add(rwl.GetWriteLock());

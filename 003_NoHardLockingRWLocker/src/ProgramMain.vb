@@ -58,11 +58,14 @@ Module ProgramMain
 
         Using (Lock.GetReadLock)
 
-            For i As Integer = 0 To (List.Count - 1)
-                ' One pass adds i to element i, e.g. element 1 goes from 5 to 6, while the copies
-                ' added below are trimmed off again.
-                List(i) = (List(i) + i)
-            Next
+            ' The increments change the list, so they take the write lock as well.
+            Using (Lock.GetWriteLock())
+                For i As Integer = 0 To (List.Count - 1)
+                    ' One pass adds i to element i, e.g. element 1 goes from 5 to 6, while the
+                    ' copies added below are trimmed off again.
+                    List(i) = (List(i) + i)
+                Next
+            End Using
 
             ' The write lock is requested while this worker still holds the read lock.
             Using (Lock.GetWriteLock())
@@ -123,9 +126,11 @@ Module ProgramMain
 
         Using (Lock1.GetReadLock)
 
-            For i As Integer = 0 To (List1.Count - 1)
-                List1(i) = (List1(i) + i)
-            Next
+            Using (Lock1.GetWriteLock())
+                For i As Integer = 0 To (List1.Count - 1)
+                    List1(i) = (List1(i) + i)
+                Next
+            End Using
 
             Using (Lock1.GetWriteLock())
 
