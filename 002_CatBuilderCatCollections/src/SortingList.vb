@@ -1946,9 +1946,9 @@ Public Class SortingList(Of T)
     ''' <summary>
     ''' Filtering runs in two passes. First, stored items that fail the filter move into a fresh
     ''' FilteredItems. Then every previously filtered item is rechecked, and those that now pass go
-    ''' back through Add, so they land at their sort position under KeepSorted. Removals go through
-    ''' RemoveAtInternal and raise notifications unless an update is open, which is why ApplyFilter wraps
-    ''' this call in one.
+    ''' back through InsertInternal, so they land at their sort position under KeepSorted. Removals
+    ''' go through RemoveAtInternal and raise notifications unless an update is open, which is why
+    ''' ApplyFilter wraps this call in one.
     ''' </summary>
     Protected Sub ApplyFilterCore()
         If _List Is Nothing Then Exit Sub

@@ -391,10 +391,11 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
             End Function
 
             ''' <summary>
-            ''' Against plain event arguments, the type, the recomputed indices and the
-            ''' descriptor must all match. Against another wrapper, an index side matches if
-            ''' either the remembered items or the stored raw indices agree. The descriptor only
-            ''' counts when one side has a negative old index.
+            ''' Against plain event arguments, the type, the recomputed new index, the old index
+            ''' that GetListChangedEventArgs carries and the descriptor must all match. Against
+            ''' another wrapper, an index side matches if either the remembered items or the
+            ''' stored raw indices agree. The descriptor only counts when one side has a negative
+            ''' old index.
             ''' </summary>
             Public Overrides Function Equals(ByVal obj As Object) As Boolean
 
@@ -409,7 +410,7 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
                         Return False
                     ElseIf Temp.NewIndex <> NewIndex Then
                         Return False
-                    ElseIf Temp.OldIndex <> OldIndex Then
+                    ElseIf Temp.OldIndex <> GetListChangedEventArgs().OldIndex Then
                         Return False
                     ElseIf Not Object.Equals(Temp.PropertyDescriptor, PropDescriptor) Then
                         Return False
