@@ -23,7 +23,7 @@ Public Class ReadWriteLocker
     ''' The thread chosen to run when every entered thread is blocked. _SuperRunCount counts its
     ''' unreleased locks.
     ''' </summary>
-    Private Shared _SuperUnlocked As Integer = -1
+    Private Shared _SuperUnlocked As Integer = NoThreadId
     Private Shared _SuperRunCount As Integer
     Private Shared _PriorityThreads As New List(Of Integer)
 
@@ -275,7 +275,7 @@ Public Class ReadWriteLocker
     ''' </summary>
     Private Function NeedsLockedForReading(ByVal currentThreadId As Integer) As Boolean
         SyncLock _AllEntered
-            If Me._SuperRunCount = 0 Then
+            If _SuperRunCount = 0 Then
                 ' The dictionaries hold one key per thread, so Count is the number of distinct
                 ' threads. The current thread is added to _AllHardLocked only just before its wait
                 ' loop. So on the first check the counts usually differ, and inside the loop they
@@ -293,13 +293,13 @@ Public Class ReadWriteLocker
                         End If
                     Next
                     If __priorityThreadId <> NoThreadId Then
-                        Me._SuperUnlocked = __priorityThreadId
+                        _SuperUnlocked = __priorityThreadId
                     Else
-                        Me._SuperUnlocked = currentThreadId
+                        _SuperUnlocked = currentThreadId
                     End If
-                    Me._SuperRunCount = 1
+                    _SuperRunCount = 1
                     Me._LocalSuperRunCount = 1
-                    If Me._SuperUnlocked <> currentThreadId Then
+                    If _SuperUnlocked <> currentThreadId Then
                         ' Wakes the chosen thread if it is someone else. Monitor.PulseAll requires
                         ' _SyncWaiter to be held, which AddReadLock and AddWriteLock do around
                         ' every call.
@@ -307,13 +307,13 @@ Public Class ReadWriteLocker
                     End If
                     Return False
                 Else
-                    Me._SuperUnlocked = NoThreadId
+                    _SuperUnlocked = NoThreadId
                 End If
             Else
                 ' While a chosen thread is running and this instance took part in choosing it,
                 ' only that thread passes here.
-                If Me._SuperUnlocked <> NoThreadId AndAlso Me._LocalSuperRunCount > 0 Then
-                    Return Me._SuperUnlocked <> currentThreadId
+                If _SuperUnlocked <> NoThreadId AndAlso Me._LocalSuperRunCount > 0 Then
+                    Return _SuperUnlocked <> currentThreadId
                 End If
             End If
         End SyncLock
@@ -367,7 +367,7 @@ Public Class ReadWriteLocker
     ''' </summary>
     Private Function NeedsLockedForWriting(ByVal currentThreadId As Integer) As Boolean
         SyncLock _AllEntered
-            If Me._SuperRunCount = 0 Then
+            If _SuperRunCount = 0 Then
                 If _AllEntered.Count = _AllHardLocked.Count Then
                     Dim __priorityThreadId As Integer = NoThreadId
                     For Each __thread In _PriorityThreads
@@ -377,22 +377,22 @@ Public Class ReadWriteLocker
                         End If
                     Next
                     If __priorityThreadId <> NoThreadId Then
-                        Me._SuperUnlocked = __priorityThreadId
+                        _SuperUnlocked = __priorityThreadId
                     Else
-                        Me._SuperUnlocked = currentThreadId
+                        _SuperUnlocked = currentThreadId
                     End If
-                    Me._SuperRunCount = 1
+                    _SuperRunCount = 1
                     Me._LocalSuperRunCount = 1
-                    If Me._SuperUnlocked <> currentThreadId Then
+                    If _SuperUnlocked <> currentThreadId Then
                         Threading.Monitor.PulseAll(Me._SyncWaiter)
                     End If
                     Return False
                 Else
-                    Me._SuperUnlocked = NoThreadId
+                    _SuperUnlocked = NoThreadId
                 End If
             Else
-                If Me._SuperUnlocked <> NoThreadId AndAlso Me._LocalSuperRunCount > 0 Then
-                    Return Me._SuperUnlocked <> currentThreadId
+                If _SuperUnlocked <> NoThreadId AndAlso Me._LocalSuperRunCount > 0 Then
+                    Return _SuperUnlocked <> currentThreadId
                 End If
             End If
         End SyncLock
@@ -503,8 +503,8 @@ Public Class ReadWriteLocker
             Else
                 _AllEntered.Add(__currentThreadId, 0)
             End If
-            If Me._SuperUnlocked = __currentThreadId Then
-                Threading.Interlocked.Increment(Me._SuperRunCount)
+            If _SuperUnlocked = __currentThreadId Then
+                Threading.Interlocked.Increment(_SuperRunCount)
                 Threading.Interlocked.Increment(Me._LocalSuperRunCount)
             End If
         End SyncLock
@@ -657,15 +657,15 @@ Public Class ReadWriteLocker
             End If
             ' _SuperRunCount is shared by all lockers while _LocalSuperRunCount belongs to this
             ' one, so both are counted down. Only the shared count clears the choice.
-            If Me._SuperUnlocked = __currentThreadId Then
-                If Me._SuperRunCount > 0 Then
-                    Threading.Interlocked.Decrement(Me._SuperRunCount)
+            If _SuperUnlocked = __currentThreadId Then
+                If _SuperRunCount > 0 Then
+                    Threading.Interlocked.Decrement(_SuperRunCount)
                 End If
                 If Me._LocalSuperRunCount > 0 Then
                     Threading.Interlocked.Decrement(Me._LocalSuperRunCount)
                 End If
-                If Me._SuperRunCount = 0 Then
-                    Me._SuperUnlocked = NoThreadId
+                If _SuperRunCount = 0 Then
+                    _SuperUnlocked = NoThreadId
                 End If
             End If
         End SyncLock
@@ -685,8 +685,8 @@ Public Class ReadWriteLocker
             Else
                 _AllEntered.Add(__currentThreadId, 0)
             End If
-            If Me._SuperUnlocked = __currentThreadId Then
-                Threading.Interlocked.Increment(Me._SuperRunCount)
+            If _SuperUnlocked = __currentThreadId Then
+                Threading.Interlocked.Increment(_SuperRunCount)
                 Threading.Interlocked.Increment(Me._LocalSuperRunCount)
             End If
         End SyncLock
@@ -830,15 +830,15 @@ Public Class ReadWriteLocker
                     _AllEntered.Item(__currentThreadId) = __weight - 1
                 End If
             End If
-            If Me._SuperUnlocked = __currentThreadId Then
-                If Me._SuperRunCount > 0 Then
-                    Threading.Interlocked.Decrement(Me._SuperRunCount)
+            If _SuperUnlocked = __currentThreadId Then
+                If _SuperRunCount > 0 Then
+                    Threading.Interlocked.Decrement(_SuperRunCount)
                 End If
                 If Me._LocalSuperRunCount > 0 Then
                     Threading.Interlocked.Decrement(Me._LocalSuperRunCount)
                 End If
-                If Me._SuperRunCount = 0 Then
-                    Me._SuperUnlocked = NoThreadId
+                If _SuperRunCount = 0 Then
+                    _SuperUnlocked = NoThreadId
                 End If
             End If
         End SyncLock
