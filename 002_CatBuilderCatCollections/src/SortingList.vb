@@ -157,8 +157,8 @@ Public Class SortingList(Of T)
         Me._CombinedSortDescriptions = GetUniqueSortDescriptions()
 
         If TypeOf __items Is ISortingList Then
-            Dim isrt = CType(__items, ISortingList)
-            canShare = SortingList(Of T).SortsAreEqual(isrt.SortDescriptions, SortDescriptions)
+            Dim sourceList = CType(__items, ISortingList)
+            canShare = SortingList(Of T).SortsAreEqual(sourceList.SortDescriptions, SortDescriptions)
 
             ' A sorting-list source that already reports being sorted is not sorted again.
             If Me._KeepSorted AndAlso Not CType(__items, ISortingList).IsSorted Then
@@ -1794,21 +1794,21 @@ Public Class SortingList(Of T)
             For i = 0 To unique.Count - 1
                 sorts(i) = unique.Item(i)
             Next
-            Dim XX As New ListSortDescriptionCollection(sorts)
+            Dim combined As New ListSortDescriptionCollection(sorts)
             SyncLock (UniqueSortSortDescriptions)
                 UniqueSortSortDescriptions.Add(SortDescriptions)
                 UniqueSortMasterSortDescriptions.Add(MasterSortDescription)
-                UniqueSortCombinedDescriptions.Add(XX)
+                UniqueSortCombinedDescriptions.Add(combined)
             End SyncLock
-            Return XX
+            Return combined
         Else
-            Dim XX As New ListSortDescriptionCollection()
+            Dim combined As New ListSortDescriptionCollection()
             SyncLock (UniqueSortSortDescriptions)
                 UniqueSortSortDescriptions.Add(SortDescriptions)
                 UniqueSortMasterSortDescriptions.Add(MasterSortDescription)
-                UniqueSortCombinedDescriptions.Add(XX)
+                UniqueSortCombinedDescriptions.Add(combined)
             End SyncLock
-            Return XX
+            Return combined
         End If
 
     End Function
@@ -2205,8 +2205,8 @@ Public Class SortingList(Of T)
         ' T to have a public parameterless constructor. The item is held only as the pending row
         ' and is not stored until EndNew.
         If e.NewItem Is Nothing Then
-            Dim X As New BindingList(Of T)
-            e.NewItem = X.AddNew
+            Dim factory As New BindingList(Of T)
+            e.NewItem = factory.AddNew
         End If
 
         ' An existing pending row is replaced without any notification.
