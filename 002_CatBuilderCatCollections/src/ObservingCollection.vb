@@ -483,7 +483,7 @@ Partial Public Class ObservingCollection(Of T)
 		End If
 	End Sub
 	
-	Private Sub RemoveNT(index As Integer) Implements IList(Of T).RemoveAt
+	Private Sub RemoveAt2(index As Integer) Implements IList(Of T).RemoveAt
 		Me.RemoveAt(index)
 	End Sub
 	
