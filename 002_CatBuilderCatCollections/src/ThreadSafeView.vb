@@ -42,9 +42,9 @@ Public Class ThreadSafeView(Of T)
   ''' <summary>
   ''' A view over another view shares that view's lock.
   ''' </summary>
-  Private Shared Function GetReadWriteLocker(ByVal _isThreadSafe As Boolean, ByVal _internalList As Object) As ReadWriteLocker
-    If TypeOf _internalList Is NonThreadSafeView Then Return DirectCast(_internalList, NonThreadSafeView).Lock
-    Return New ReadWriteLocker(_isThreadSafe)
+  Private Shared Function GetReadWriteLocker(ByVal __isThreadSafe As Boolean, ByVal __internalList As Object) As ReadWriteLocker
+    If TypeOf __internalList Is NonThreadSafeView Then Return DirectCast(__internalList, NonThreadSafeView).Lock
+    Return New ReadWriteLocker(__isThreadSafe)
   End Function
 
   ''' <summary>
@@ -138,8 +138,8 @@ Public Class ThreadSafeView(Of T)
   Private _BufferChanges As Boolean
   Private _BufferInternalChanges As Boolean
   Private _SupportsListChangingEvent As Boolean
-  Private _BeforeDeletedCalled As Boolean
-  Private _BeforeDeleteCalled As Boolean
+  Private _InternalBeforeDeleteCalled As Boolean
+  Private _ExternalBeforeDeleteCalled As Boolean
   Private _ClearedWhileReading As Boolean
   ''' <summary>
   ''' Depth counters for BeginExternalChange and BeginInternalChange. They are changed through
@@ -207,7 +207,7 @@ Public Class ThreadSafeView(Of T)
       If value Is _InternalList Then Exit Property
 
       Dim _Lock As ReadWriteLocker
-      Dim _Bottom As IEnumerable(Of T)
+      Dim _OldInternalList As IEnumerable(Of T)
       SyncLock _SyncInternalList
         ' The lock is captured before the swap so the Finally block releases the same object it
         ' acquired.
@@ -218,7 +218,7 @@ Public Class ThreadSafeView(Of T)
         Try
           ' The old list is kept so that, when buffering, only its items are taken out of the
           ' view.
-          _Bottom = _InternalList
+          _OldInternalList = _InternalList
           ' Handlers are removed before the reference changes, so the old list stops driving
           ' this view.
           Me.UnwireInternalList()
@@ -240,7 +240,7 @@ Public Class ThreadSafeView(Of T)
               ' With buffering on, only the old source's items are removed, so items held only
               ' by the view survive. Otherwise the view is emptied before it is rebuilt.
               If Me.BufferChanges = True Then
-                _ExternalList.RemoveRange(_Bottom)
+                _ExternalList.RemoveRange(_OldInternalList)
               Else
                 _ExternalList.Clear()
               End If
@@ -647,10 +647,8 @@ Public Class ThreadSafeView(Of T)
 
     Protected Overrides Sub InternalRemoveRange(ByVal items As System.Collections.Generic.IEnumerable(Of T))
         If Me.IsReading Then
-            Dim _Count As Integer = Me.InternalCount
             For Each _Item As T In items
                 _ItemsRemovedCache.Add(_Item)
-                _Count += 1
             Next
         Else
 
@@ -662,11 +660,9 @@ Public Class ThreadSafeView(Of T)
 
     Protected Overrides Sub InternalRemoveRange(ByVal items As System.Collections.IEnumerable)
         If Me.IsReading Then
-            Dim _Count As Integer = Me.InternalCount
             For Each _Item As Object In items
                 If TypeOf _Item Is T Then
                     _ItemsRemovedCache.Add(DirectCast(_Item, T))
-                    _Count += 1
                 End If
             Next
         Else
@@ -1279,7 +1275,7 @@ Public Class ThreadSafeView(Of T)
             _ExternalList.Remove(_InternalList(e.NewIndex))
             ' This flag tells the following ListChanged handler that the deletion was already
             ' mirrored, so no full resynchronization is needed.
-            _BeforeDeletedCalled = True
+            _InternalBeforeDeleteCalled = True
           End If
         Finally
           If TypeOf _ExternalList Is SortingList(Of T) Then
@@ -1308,7 +1304,7 @@ Public Class ThreadSafeView(Of T)
           ' through the view from echoing back.
           If e.ListChangedType = ListChangedType.ItemAdded Then
             _ExternalList.Add(_InternalList(e.NewIndex))
-          ElseIf (_BeforeDeletedCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
+          ElseIf (_InternalBeforeDeleteCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
                  OrElse e.ListChangedType = ListChangedType.Reset Then
             'Resynchronize
             Me.SynchronizeExternalListWithInternalList()
@@ -1323,7 +1319,7 @@ Public Class ThreadSafeView(Of T)
       Me.EndExternalChange()
     End Try
     ' The flag covers only one before/after pair, so it is reset after every event.
-    _BeforeDeletedCalled = False
+    _InternalBeforeDeleteCalled = False
   End Sub
 
   Protected Overrides Sub OnBeforeListChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs) Handles _ExternalList.BeforeListChanged
@@ -1340,7 +1336,7 @@ Public Class ThreadSafeView(Of T)
             If Not (TypeOf _ExternalList Is SortingList(Of T) AndAlso DirectCast(_ExternalList, SortingList(Of T)).FilteredItems.Contains(_ExternalList(e.NewIndex))) Then
               _InternalList.Remove(_ExternalList(e.NewIndex))
             End If
-            _BeforeDeleteCalled = True
+            _ExternalBeforeDeleteCalled = True
           End If
         Finally
           If TypeOf _InternalList Is SortingList(Of T) Then
@@ -1371,7 +1367,7 @@ Public Class ThreadSafeView(Of T)
             If e.NewIndex >= 0 AndAlso e.NewIndex < _ExternalList.Count Then
               _InternalList.Add(_ExternalList(e.NewIndex))
             End If
-          ElseIf (_BeforeDeleteCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
+          ElseIf (_ExternalBeforeDeleteCalled = False AndAlso e.ListChangedType = ListChangedType.ItemDeleted) _
                  OrElse e.ListChangedType = ListChangedType.Reset Then
             'Resynchronize
             Me.SynchronizeInternalListWithExternalList()
@@ -1385,7 +1381,7 @@ Public Class ThreadSafeView(Of T)
     Finally
       Me.EndInternalChange()
     End Try
-    _BeforeDeleteCalled = False
+    _ExternalBeforeDeleteCalled = False
     ' After-change handling runs before subscribers of the base ListChanged event are notified.
     Me.OnAfterListChanged(sender, e)
     MyBase.OnListChanged(sender, e)
