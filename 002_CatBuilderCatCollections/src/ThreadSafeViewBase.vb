@@ -102,15 +102,15 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         Public Sub InsertRange(ByVal index As Integer, ByVal items As IEnumerable(Of ListChangedEventArgs))
             Dim InsertIndex As Integer = index
 
-            For Each removed As ListChangedEventArgs In items
-                If Not Contains(removed) Then
-                    If removed.ListChangedType = ListChangedType.Reset Then
+            For Each change As ListChangedEventArgs In items
+                If Not Contains(change) Then
+                    If change.ListChangedType = ListChangedType.Reset Then
                         ' Unlike Add, every Reset here purges non-Reset entries before
                         ' insertion, even when a Reset is already queued.
                         ClearForReset()
                     End If
 
-                    Insert(InsertIndex, removed)
+                    Insert(InsertIndex, change)
                     ' Advances for each item that passed the first duplicate check, so
                     ' accepted items stay in their given order starting at index.
                     InsertIndex += 1
@@ -123,16 +123,16 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         ''' Reset is queued never reach Add.
         ''' </summary>
         Public Sub AddRange(ByVal items As IEnumerable(Of ListChangedEventArgs))
-            For Each removed As ListChangedEventArgs In items
-                If Not Contains(removed) Then
-                    If removed.ListChangedType = ListChangedType.Reset Then
+            For Each change As ListChangedEventArgs In items
+                If Not Contains(change) Then
+                    If change.ListChangedType = ListChangedType.Reset Then
                         If Not _ContainsReset Then
                             ClearForReset()
                         End If
                     ElseIf _ContainsReset Then
                         Continue For
                     End If
-                    Add(removed)
+                    Add(change)
                 End If
             Next
         End Sub
@@ -404,30 +404,30 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
                 If Object.ReferenceEquals(Me, obj) Then Return True
 
                 If TypeOf obj Is ListChangedEventArgs Then
-                    Dim Temp As ListChangedEventArgs = DirectCast(obj, ListChangedEventArgs)
+                    Dim other As ListChangedEventArgs = DirectCast(obj, ListChangedEventArgs)
 
-                    If Temp.ListChangedType <> ListChangeType Then
+                    If other.ListChangedType <> ListChangeType Then
                         Return False
-                    ElseIf Temp.NewIndex <> NewIndex Then
+                    ElseIf other.NewIndex <> NewIndex Then
                         Return False
-                    ElseIf Temp.OldIndex <> GetListChangedEventArgs().OldIndex Then
+                    ElseIf other.OldIndex <> GetListChangedEventArgs().OldIndex Then
                         Return False
-                    ElseIf Not Object.Equals(Temp.PropertyDescriptor, PropDescriptor) Then
+                    ElseIf Not Object.Equals(other.PropertyDescriptor, PropDescriptor) Then
                         Return False
                     End If
                 ElseIf TypeOf obj Is ItemListChangedEventArgs Then
-                    Dim Temp As ItemListChangedEventArgs = DirectCast(obj, ItemListChangedEventArgs)
+                    Dim other As ItemListChangedEventArgs = DirectCast(obj, ItemListChangedEventArgs)
 
-                    If Temp.ListChangeType <> ListChangeType Then
+                    If other.ListChangeType <> ListChangeType Then
                         Return False
-                    ElseIf (Not Object.Equals(Temp.NewItem, NewItem)) AndAlso (Temp._NewIndex <> _NewIndex) Then
+                    ElseIf (Not Object.Equals(other.NewItem, NewItem)) AndAlso (other._NewIndex <> _NewIndex) Then
                         Return False
-                    ElseIf (Not Object.Equals(Temp.OldItem, OldItem)) AndAlso (Temp._OldIndex <> _OldIndex) Then
+                    ElseIf (Not Object.Equals(other.OldItem, OldItem)) AndAlso (other._OldIndex <> _OldIndex) Then
                         Return False
 
                         'This one is a little tricky.  This condition will occur
                         'when an index is not subscribed when ListChanged is checked.
-                    ElseIf ((Temp._OldIndex < 0) OrElse (_OldIndex < 0)) AndAlso (Not Object.Equals(Temp.PropDescriptor, PropDescriptor)) Then
+                    ElseIf ((other._OldIndex < 0) OrElse (_OldIndex < 0)) AndAlso (Not Object.Equals(other.PropDescriptor, PropDescriptor)) Then
                         Return False
                     End If
                 Else
