@@ -51,10 +51,10 @@ Module ProgramMain
 
     ' A function to run inside multiple threads
     Public Sub FunctionToRunInMultipleThreads(ByVal threadContext As Object)
-        ' Our thread count
-        Dim intThreadCount As Integer = CInt(threadContext)
+        ' Our thread number
+        Dim intThreadNumber As Integer = CInt(threadContext)
 
-        Console.WriteLine("thread {0} started...", intThreadCount)
+        Console.WriteLine("thread {0} started...", intThreadNumber)
 
         Using (Lock.GetReadLock)
 
@@ -89,40 +89,40 @@ Module ProgramMain
                 List.RemoveRange(10, (List.Count - 10))
 
                 For i As Integer = 0 To (List.Count - 1)
-                    Console.WriteLine("List value {2}: {0}, on thread {1}.", List(i), intThreadCount, i)
+                    Console.WriteLine("List value {2}: {0}, on thread {1}.", List(i), intThreadNumber, i)
                 Next
 
             End Using
 
         End Using
 
-        Dim intIndex0 As Integer = 0
+        Dim intIndex As Integer = 0
 
-        ' For Each gives no position, so intIndex0 tracks which element to increment.
-        For Each tmpItem1 As Integer In List2
-            List2(intIndex0) += 1
-            Console.WriteLine("List2 #1 value {2}: {0}, on thread {1}.", tmpItem1, intThreadCount, intIndex0)
-            intIndex0 += 1
+        ' For Each gives no position, so intIndex tracks which element to increment.
+        For Each tmpItem As Integer In List2
+            List2(intIndex) += 1
+            Console.WriteLine("List2 #1 value {2}: {0}, on thread {1}.", tmpItem, intThreadNumber, intIndex)
+            intIndex += 1
         Next
 
-        intIndex0 = 0
+        intIndex = 0
 
-        For Each tmpItem1 As Integer In List2
-            Console.WriteLine("List2 Repeat #1 value {2}: {0}, on thread {1}.", tmpItem1, intThreadCount, intIndex0)
-            intIndex0 += 1
+        For Each tmpItem As Integer In List2
+            Console.WriteLine("List2 Repeat #1 value {2}: {0}, on thread {1}.", tmpItem, intThreadNumber, intIndex)
+            intIndex += 1
         Next
 
-        Console.WriteLine("Thread {0} finished...", intThreadCount)
+        Console.WriteLine("Thread {0} finished...", intThreadNumber)
 
         ' Decrement comes last so the wait loop ends only after this worker's output.
         Interlocked.Decrement(IsBusy)
     End Sub
 
     Public Sub FunctionToRunInMultipleThreads1(ByVal threadContext As Object)
-        ' Our thread count
-        Dim intThreadCount As Integer = CInt(threadContext)
+        ' Our thread number
+        Dim intThreadNumber As Integer = CInt(threadContext)
 
-        Console.WriteLine("thread {0} started...", intThreadCount)
+        Console.WriteLine("thread {0} started...", intThreadNumber)
 
         Using (Lock1.GetReadLock)
 
@@ -149,29 +149,29 @@ Module ProgramMain
                 List1.RemoveRange(10, (List1.Count - 10))
 
                 For i As Integer = 0 To (List1.Count - 1)
-                    Console.WriteLine("List1 value {2}: {0}, on thread {1}.", List1(i), intThreadCount, i)
+                    Console.WriteLine("List1 value {2}: {0}, on thread {1}.", List1(i), intThreadNumber, i)
                 Next
 
             End Using
 
         End Using
 
-        Dim intIndex0 As Integer = 0
+        Dim intIndex As Integer = 0
 
-        For Each tmpItem1 As Integer In List2
-            List2(intIndex0) += 1
-            Console.WriteLine("List2 #2 value {2}: {0}, on thread {1}.", tmpItem1, intThreadCount, intIndex0)
-            intIndex0 += 1
+        For Each tmpItem As Integer In List2
+            List2(intIndex) += 1
+            Console.WriteLine("List2 #2 value {2}: {0}, on thread {1}.", tmpItem, intThreadNumber, intIndex)
+            intIndex += 1
         Next
 
-        intIndex0 = 0
+        intIndex = 0
 
-        For Each tmpItem1 As Integer In List2
-            Console.WriteLine("List2 Repeat #2 value {2}: {0}, on thread {1}.", tmpItem1, intThreadCount, intIndex0)
-            intIndex0 += 1
+        For Each tmpItem As Integer In List2
+            Console.WriteLine("List2 Repeat #2 value {2}: {0}, on thread {1}.", tmpItem, intThreadNumber, intIndex)
+            intIndex += 1
         Next
 
-        Console.WriteLine("Thread {0} finished...", intThreadCount)
+        Console.WriteLine("Thread {0} finished...", intThreadNumber)
 
         Interlocked.Decrement(IsBusy1)
     End Sub

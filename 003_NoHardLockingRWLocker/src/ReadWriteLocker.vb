@@ -436,16 +436,16 @@ Public Class ReadWriteLocker
                     'Before running to this do loop you have to take care to pulse to the last running thread (a running thread is the last thread (the current thread)
                     'which has exit the do loop without having a pulse - or the first running thread who has entered it
 
-                    Dim priorThreadId As Integer = NoThreadId
-                    For Each priorId As Integer In _PriorityThreads
-                        If _AllEntered.ContainsKey(priorId) Then
-                            priorThreadId = priorId
+                    Dim priorityThreadId As Integer = NoThreadId
+                    For Each priorityId As Integer In _PriorityThreads
+                        If _AllEntered.ContainsKey(priorityId) Then
+                            priorityThreadId = priorityId
                             Exit For
                         End If
                     Next
 
-                    If (priorThreadId <> NoThreadId) Then
-                        _SuperUnlocked = priorThreadId
+                    If (priorityThreadId <> NoThreadId) Then
+                        _SuperUnlocked = priorityThreadId
                     Else
                         _SuperUnlocked = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
@@ -484,12 +484,12 @@ Public Class ReadWriteLocker
                 ' _AllHardLockedLocally. _PriorityThreads is shared, so it is enumerated under
                 ' the _AllEntered lock, taken after _AllEnteredLocally.
                 If _AllEnteredLocally.Count = _AllHardLockedLocally.Count Then
-                    Dim priorThreadId As Integer = NoThreadId
+                    Dim priorityThreadId As Integer = NoThreadId
 
                     SyncLock _AllEntered
-                        For Each priorId As Integer In _PriorityThreads
-                            If _AllEnteredLocally.ContainsKey(priorId) Then
-                                priorThreadId = priorId
+                        For Each priorityId As Integer In _PriorityThreads
+                            If _AllEnteredLocally.ContainsKey(priorityId) Then
+                                priorityThreadId = priorityId
                                 Exit For
                             End If
                         Next
@@ -497,8 +497,8 @@ Public Class ReadWriteLocker
 
                     ' As in the shared selection, a priority thread that has not entered this
                     ' instance is not chosen, since only its own release would end the choice.
-                    If (priorThreadId <> NoThreadId) Then
-                        _SuperUnlockedLocally = priorThreadId
+                    If (priorityThreadId <> NoThreadId) Then
+                        _SuperUnlockedLocally = priorityThreadId
                     Else
                         _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
@@ -547,17 +547,17 @@ Public Class ReadWriteLocker
                 If _AllEntered.Count = _AllHardLocked.Count Then
                     'Before running to this do loop you have to take care to pulse to the last running thread (a running thread is the last thread (the current thread)
                     'which has exit the do loop without having a pulse - or the first running thread who has entered it
-                    Dim priorThreadId As Integer = NoThreadId
+                    Dim priorityThreadId As Integer = NoThreadId
 
-                    For Each priorId As Integer In _PriorityThreads
-                        If _AllEntered.ContainsKey(priorId) Then
-                            priorThreadId = priorId
+                    For Each priorityId As Integer In _PriorityThreads
+                        If _AllEntered.ContainsKey(priorityId) Then
+                            priorityThreadId = priorityId
                             Exit For
                         End If
                     Next
 
-                    If (priorThreadId <> NoThreadId) Then
-                        _SuperUnlocked = priorThreadId
+                    If (priorityThreadId <> NoThreadId) Then
+                        _SuperUnlocked = priorityThreadId
                     Else
                         _SuperUnlocked = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
@@ -584,18 +584,18 @@ Public Class ReadWriteLocker
         SyncLock (_AllEnteredLocally)
             If (_SuperRunCountLocally = 0) Then
                 If (_AllEnteredLocally.Count = _AllHardLockedLocally.Count) Then
-                    Dim priorThreadId As Integer = NoThreadId
+                    Dim priorityThreadId As Integer = NoThreadId
                     SyncLock _AllEntered
-                        For Each priorId As Integer In _PriorityThreads
-                            If (_AllEnteredLocally.ContainsKey(priorId)) Then
-                                priorThreadId = priorId
+                        For Each priorityId As Integer In _PriorityThreads
+                            If (_AllEnteredLocally.ContainsKey(priorityId)) Then
+                                priorityThreadId = priorityId
                                 Exit For
                             End If
                         Next
                     End SyncLock
 
-                    If (priorThreadId <> NoThreadId) Then
-                        _SuperUnlockedLocally = priorThreadId
+                    If (priorityThreadId <> NoThreadId) Then
+                        _SuperUnlockedLocally = priorityThreadId
                     Else
                         _SuperUnlockedLocally = currentThreadId 'THROWING THE OTHER THREADS OUT
                     End If
