@@ -101,12 +101,12 @@ Public Class WeakEventHandler(Of E As EventArgs)
 	Implements IDisposable
 
 	Public Sub New()
-		_OpenHandler = New List(Of IWeakEventInterface(Of E))
+		_Targets = New List(Of IWeakEventInterface(Of E))
 	End Sub
 
 	Public Sub [AddHandler](ByVal handler As EventHandler(Of E))
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 			' Lets a wrapper whose subscriber was collected remove itself when an event is
 			' next raised.
 			Dim unregister As New UnregisterCallback(Of E)(AddressOf Me.[RemoveHandler])
@@ -115,22 +115,22 @@ Public Class WeakEventHandler(Of E As EventArgs)
 			' E. A declaring structure breaks the Class constraint on T.
 			Dim ctor As ConstructorInfo = GetType(WeakTarget(Of ,)).MakeGenericType(handler.Method.DeclaringType, GetType(E)).GetConstructor(New Type() {GetType(EventHandler(Of E)), GetType(UnregisterCallback(Of E))})
 			Dim open As IWeakEventInterface(Of E) = DirectCast(ctor.Invoke(New Object() {handler, unregister}), IWeakEventInterface(Of E))
-			_OpenHandler.Add(open)
+			_Targets.Add(open)
 		End SyncLock
 	End Sub
 
 	Public Sub [RemoveHandler](ByVal handler As EventHandler(Of E))
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
 			Dim i As Integer
 			' Backwards so each RemoveAt leaves the remaining indices valid. Every entry
 			' matching the target goes.
-			For i = _OpenHandler.Count - 1 To 0 Step -1
-				Dim entry As IWeakEventInterface(Of E) = _OpenHandler.Item(i)
+			For i = _Targets.Count - 1 To 0 Step -1
+				Dim entry As IWeakEventInterface(Of E) = _Targets.Item(i)
 
 				If entry.IsTarget(handler.Target) Then
-					_OpenHandler.RemoveAt(i)
+					_Targets.RemoveAt(i)
 				End If
 			Next
 		End SyncLock
@@ -138,28 +138,27 @@ Public Class WeakEventHandler(Of E As EventArgs)
 
 	Public Sub [RaiseEvent](ByVal sender As Object, ByVal args As E)
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
-			For Each entry As IWeakEventInterface(Of E) In _OpenHandler.ToArray()
-				Dim weakMethod As [Delegate] = entry.Handler
-				DirectCast(weakMethod, EventHandler(Of E)).Invoke(sender, args)
+			For Each entry As IWeakEventInterface(Of E) In _Targets.ToArray()
+				entry.Handler.Invoke(sender, args)
 			Next
 		End SyncLock
 	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
-			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakEventInterface(Of E) In _OpenHandler.ToArray()
+			If _Targets IsNot Nothing Then
+				For Each entry As IWeakEventInterface(Of E) In _Targets.ToArray()
 					entry.Dispose()
 				Next
 				' After this, all add, remove and raise calls are no-ops.
-				_OpenHandler = Nothing
+				_Targets = Nothing
 			End If
 		End SyncLock
 		GC.SuppressFinalize(Me)
 	End Sub
 
 
-	Private _OpenHandler As List(Of IWeakEventInterface(Of E))
+	Private _Targets As List(Of IWeakEventInterface(Of E))
 End Class

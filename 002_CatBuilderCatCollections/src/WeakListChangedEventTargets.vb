@@ -104,13 +104,13 @@ Public Class WeakListChangedEventHandler
 	Implements IDisposable
 
 	Public Sub New()
-		_OpenHandler = New List(Of IWeakListChangedEventInterface)
+		_Targets = New List(Of IWeakListChangedEventInterface)
 	End Sub
 
 	Public Sub [AddHandler](ByVal handler As ListChangedEventHandler)
 		SyncLock Me
 
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 			' Passed to each wrapper so a collected subscriber can remove itself on the next
 			' raise.
 			Dim unregister As New UnregisterListChangedCallback(AddressOf Me.[RemoveHandler])
@@ -119,21 +119,21 @@ Public Class WeakListChangedEventHandler
 			' on a structure breaks the Class constraint, and MakeGenericType throws.
 			Dim ctor As ConstructorInfo = GetType(WeakListChangedTarget(Of )).MakeGenericType(handler.Method.DeclaringType).GetConstructor(New Type() {GetType(ListChangedEventHandler), GetType(UnregisterListChangedCallback)})
 			Dim open As IWeakListChangedEventInterface = DirectCast(ctor.Invoke(New Object() {handler, unregister}), IWeakListChangedEventInterface)
-			_OpenHandler.Add(open)
+			_Targets.Add(open)
 		End SyncLock
 	End Sub
 
 	Public Sub [RemoveHandler](ByVal handler As ListChangedEventHandler)
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
 			Dim i As Integer
 			' Walks backwards so removing an entry does not shift indices still to be visited.
 			' Every matching entry is removed, not only the first.
-			For i = _OpenHandler.Count - 1 To 0 Step -1
-				Dim entry As IWeakListChangedEventInterface = _OpenHandler.Item(i)
+			For i = _Targets.Count - 1 To 0 Step -1
+				Dim entry As IWeakListChangedEventInterface = _Targets.Item(i)
 				If entry.IsTarget(handler.Target) Then
-					_OpenHandler.RemoveAt(i)
+					_Targets.RemoveAt(i)
 				End If
 			Next
 		End SyncLock
@@ -141,31 +141,30 @@ Public Class WeakListChangedEventHandler
 
 	Public Sub [RaiseEvent](ByVal sender As Object, ByVal args As ListChangedEventArgs)
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
-			For Each entry As IWeakListChangedEventInterface In _OpenHandler.ToArray()
-				Dim weakMethod As [Delegate] = entry.Handler
-				DirectCast(weakMethod, ListChangedEventHandler).Invoke(sender, args)
+			For Each entry As IWeakListChangedEventInterface In _Targets.ToArray()
+				entry.Handler.Invoke(sender, args)
 			Next
 		End SyncLock
 	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
-			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakListChangedEventInterface In _OpenHandler.ToArray()
+			If _Targets IsNot Nothing Then
+				For Each entry As IWeakListChangedEventInterface In _Targets.ToArray()
 					entry.Dispose()
 				Next
 
 				' After disposal, AddHandler, RemoveHandler and RaiseEvent all return without
 				' doing anything.
-				_OpenHandler = Nothing
+				_Targets = Nothing
 			End If
 		End SyncLock
 		GC.SuppressFinalize(Me)
 	End Sub
 
 
-	Private _OpenHandler As List(Of IWeakListChangedEventInterface)
+	Private _Targets As List(Of IWeakListChangedEventInterface)
 
 End Class

@@ -102,7 +102,7 @@ Public Class WeakPropertyChangedEventHandler
 	Implements IDisposable
 
 	Public Sub New()
-		_OpenHandler = New List(Of IWeakPropertyChangedEventInterface)
+		_Targets = New List(Of IWeakPropertyChangedEventInterface)
 	End Sub
 
 	Public ReadOnly Property IsEmpty() As Boolean
@@ -116,7 +116,7 @@ Public Class WeakPropertyChangedEventHandler
 	Public ReadOnly Property Count() As Integer
 		Get
 			SyncLock Me
-				Return _OpenHandler.Count
+				Return _Targets.Count
 			End SyncLock
 		End Get
 	End Property
@@ -124,7 +124,7 @@ Public Class WeakPropertyChangedEventHandler
 	Public Sub [AddHandler](ByVal handler As PropertyChangedEventHandler)
 		SyncLock Me
 
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 			' Handed to each wrapper so a collected subscriber can be dropped during a later
 			' raise.
 			Dim unregister As New UnregisterPropertyChangedCallback(AddressOf Me.[RemoveHandler])
@@ -133,21 +133,21 @@ Public Class WeakPropertyChangedEventHandler
 			' declaring structure fails the Class constraint, and MakeGenericType throws.
 			Dim ctor As ConstructorInfo = GetType(WeakPropertyChangedTarget(Of )).MakeGenericType(handler.Method.DeclaringType).GetConstructor(New Type() {GetType(PropertyChangedEventHandler), GetType(UnregisterPropertyChangedCallback)})
 			Dim open As IWeakPropertyChangedEventInterface = DirectCast(ctor.Invoke(New Object() {handler, unregister}), IWeakPropertyChangedEventInterface)
-			_OpenHandler.Add(open)
+			_Targets.Add(open)
 		End SyncLock
 	End Sub
 
 	Public Sub [RemoveHandler](ByVal handler As PropertyChangedEventHandler)
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
 			Dim i As Integer
 			' Iterates from the end so RemoveAt does not skip entries. All entries matching
 			' the target are removed.
-			For i = _OpenHandler.Count - 1 To 0 Step -1
-				Dim entry As IWeakPropertyChangedEventInterface = _OpenHandler.Item(i)
+			For i = _Targets.Count - 1 To 0 Step -1
+				Dim entry As IWeakPropertyChangedEventInterface = _Targets.Item(i)
 				If entry.IsTarget(handler.Target) Then
-					_OpenHandler.RemoveAt(i)
+					_Targets.RemoveAt(i)
 				End If
 			Next
 		End SyncLock
@@ -155,30 +155,29 @@ Public Class WeakPropertyChangedEventHandler
 
 	Public Sub [RaiseEvent](ByVal sender As Object, ByVal args As PropertyChangedEventArgs)
 		SyncLock Me
-			If _OpenHandler Is Nothing Then Exit Sub
+			If _Targets Is Nothing Then Exit Sub
 
-			For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler.ToArray()
-				Dim weakMethod As [Delegate] = entry.Handler
-				DirectCast(weakMethod, PropertyChangedEventHandler).Invoke(sender, args)
+			For Each entry As IWeakPropertyChangedEventInterface In _Targets.ToArray()
+				entry.Handler.Invoke(sender, args)
 			Next
 		End SyncLock
 	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 		SyncLock Me
-			If _OpenHandler IsNot Nothing Then
-				For Each entry As IWeakPropertyChangedEventInterface In _OpenHandler.ToArray()
+			If _Targets IsNot Nothing Then
+				For Each entry As IWeakPropertyChangedEventInterface In _Targets.ToArray()
 					entry.Dispose()
 				Next
 
 				' From here on, the add, remove and raise methods exit immediately.
-				_OpenHandler = Nothing
+				_Targets = Nothing
 			End If
 		End SyncLock
 		GC.SuppressFinalize(Me)
 	End Sub
 
 
-	Private _OpenHandler As List(Of IWeakPropertyChangedEventInterface)
+	Private _Targets As List(Of IWeakPropertyChangedEventInterface)
 
 End Class
