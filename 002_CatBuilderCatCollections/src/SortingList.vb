@@ -2284,7 +2284,6 @@ Public Class SortingList(Of T)
                     ' This allows some flexibility when dealing with 
                     ' 'fresh' objects
                     If Not ContainsIdentical(newItem) Then
-                        Dim insertIndex As Integer = NewLineIndex
                         OnBeforeListChanged(Me, New ListChangedEventArgs(System.ComponentModel.ListChangedType.Reset, -1))
                         Try
                             Me._RaiseListChangedNotifications = False

@@ -665,7 +665,6 @@ Public Class ReadWriteLocker
 
     Private Sub AddReadLock(ByVal tryAddReadLock As Boolean)
         Dim currentThreadId = Thread.CurrentThread.ManagedThreadId
-        Dim lockValue As Boolean = False
 
         Dim registeredCount As Integer = -1
 
@@ -805,7 +804,6 @@ Public Class ReadWriteLocker
 
     Private Sub RemoveReadLock()
         Dim currentThreadId = Thread.CurrentThread.ManagedThreadId
-        Dim lockValue As Boolean = False
 
         Dim registeredCount As Integer = -1
         SyncLock _SyncWaiter
@@ -884,7 +882,6 @@ Public Class ReadWriteLocker
     Private Sub AddWriteLock(ByVal tryAddWriteLock As Boolean)
 
         Dim currentThreadId = Thread.CurrentThread.ManagedThreadId
-        Dim lockValue As Boolean = False
 
         Dim registeredCount As Integer = -1
 
@@ -1003,7 +1000,6 @@ Public Class ReadWriteLocker
 
     Private Sub RemoveWriteLock()
         Dim currentThreadId = Thread.CurrentThread.ManagedThreadId
-        Dim lockValue As Boolean = False
         Dim registeredCount As Integer = -1
 
         SyncLock _SyncWaiter
