@@ -566,8 +566,6 @@ Public Class SortingList(Of T)
     End Function
 
     Private Function InsertInternal(ByVal index As Integer, ByVal item As T) As Integer
-        Dim fireReset As Boolean = False
-
         If _List Is Nothing Then Return -1
 
         ' A rejected item goes to FilteredItems instead of the list, and -1 is returned. While a
@@ -1073,8 +1071,6 @@ Public Class SortingList(Of T)
     ''' </summary>
     Friend Function AddSorted(ByVal items As System.Collections.Generic.IEnumerable(Of T)) As Boolean
         If Not AllowAdd OrElse _List Is Nothing Then Return False
-
-        Dim itemIndex As Integer = _List.Count
 
         If _RaiseListChangedNotifications Then CancelNew()
 

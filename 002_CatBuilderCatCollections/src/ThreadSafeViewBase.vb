@@ -1251,7 +1251,6 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
 #Region " AddRange and RemoveRange Methods "
 
     Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.Generic.IEnumerable(Of T)) Implements IBindingList(Of T).InsertRange
-        Dim newIndex As Integer = index
         Try
             LockForWriting()
             InternalInsertRange(index, items)
@@ -1260,7 +1259,6 @@ Partial Public MustInherit Class ThreadSafeViewBase(Of T)
         End Try
     End Sub
     Public Overloads Sub InsertRange(ByVal index As Integer, ByVal items As System.Collections.IEnumerable) Implements IBindingList(Of T).InsertRange
-        Dim newIndex As Integer = index
         Try
             LockForWriting()
             InternalInsertRange(index, items)
